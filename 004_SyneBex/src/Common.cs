@@ -37,7 +37,7 @@ namespace SyneBex
                     string folderPath = Environment.GetFolderPath(Environment.SpecialFolder.Personal);
                     // The folder is not created here. If it does not exist, opening the log throws
                     // and that exception is swallowed.
-                    gblErrorLogPath = folderPath + @"\Filelize\SyneBexError.txt";
+                    gblErrorLogPath = folderPath + @"\Peldavan\SyneBexError.txt";
                     gblIsDebugOn = true;
                 }
             }

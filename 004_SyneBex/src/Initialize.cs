@@ -26,7 +26,7 @@ namespace SyneBex
                 if (!flag)
                 {
                     string path = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData);
-                    path = Conversions.ToString(Operators.ConcatenateObject(path + @"\Filelize\Peldavan\", Common.gblFileStartPath));
+                    path = Conversions.ToString(Operators.ConcatenateObject(path + @"\Peldavan\Peldavan\", Common.gblFileStartPath));
                     if (File.Exists(path))
                     {
                         Process.Start(path);
