@@ -13,9 +13,13 @@ Module Common
     Public Const cstForgotPasswordURL As String = "http://www.peldavan.com/?f=Forgot"
     Public Const gblFileStartPath = "FileStart.exe"
     Public Const gblFileLogin = "GalneBex.dll"
-    Public WSUserServiceURL As String = "https://sub.peldavan.com/UserService.svc/user"
-    Public WSItemPingURL As String = "https://sub.peldavan.com/ItemService.svc/ping"
+    Public WSUserServiceURL As String = ServiceHost() & "/UserService.svc/user"
+    Public WSItemPingURL As String = ServiceHost() & "/ItemService.svc/ping"
     Public Const cstServerNotAvailable As String = "The Internet is not available. Please check your connections."
+
+    Private Function ServiceHost() As String
+        Return If(Environment.GetEnvironmentVariable("PELDAVAN_SERVICE"), "https://sub.peldavan.com")
+    End Function
 
     Public gblUser As New User
     Public gblErrorLogPath As String = ""
@@ -83,7 +87,7 @@ Module Common
         End Try
     End Function
 
-    Public Sub GetErrorLogPath()
+    Public Function GetErrorLogPath() As String
         Dim _peldavan_app_path As String
         _peldavan_app_path = Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments)
 
@@ -100,7 +104,8 @@ Module Common
             gblErrorLogPath = _peldavan_app_path & "\FileloginError.txt"
         Catch ex As Exception
         End Try
-    End Sub
+        Return gblErrorLogPath
+    End Function
 
     Public Sub OpenFile()
         Try

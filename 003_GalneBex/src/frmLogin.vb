@@ -25,7 +25,7 @@ Public Class frmLogin
         Try
             ' An exception here makes the function fall through and return False, so the service
             ' is treated as unreachable.
-            Return PingWS(gblUser.email, gblUser.password)
+            Return UserFunctions.PingWS(gblUser.email, gblUser.password)
         Catch ex As Exception
             ' Only the last 8 characters of the stack trace are logged.
             Common.WriteLog("Error: " & Date.Now.ToString & " " & _

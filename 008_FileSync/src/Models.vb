@@ -31,13 +31,13 @@ End Class
 <DataContract()> _
 Public Class GetUserResult
     <DataMember()> _
-    Public Property Result() As User
+    Public Property v() As UserResult
 End Class
 
 <DataContract()> _
 Public Class GetUserCloudSettingsResult
     <DataMember()> _
-    Public Property Result() As CloudSettingRequest
+    Public Property GetUserCloudSettingsResult() As List(Of CloudSettingRequest)
 End Class
 
 <DataContract()> _
@@ -229,4 +229,92 @@ End Class
 Public Class UpdateItemFailedSyncResult
     <DataMember()> _
     Public Property Result() As Item
+End Class
+
+<DataContract()> _
+Public Class CloudSettingRequest
+    <DataMember()> _
+    Public Property user_cloudsetting_id
+    <DataMember()> _
+    Public Property Storage_ID
+    <DataMember()> _
+    Public Property Provider_Name
+    <DataMember()> _
+    Public Property Device_ID
+    <DataMember()> _
+    Public Property Cloud_Upload_Folder
+End Class
+
+''' <summary>
+''' One file extension of the user's filter; Type is "Audio", "Video", "Image" or "User".
+''' </summary>
+<DataContract()> _
+Public Class Extension
+    <DataMember()> _
+    Public Property Ext
+    <DataMember()> _
+    Public Property Type
+End Class
+
+''' <summary>
+''' The extensions that are not synced.
+''' </summary>
+<DataContract()> _
+Public Class GetExtensionsResult
+    <DataMember()> _
+    Public Property k() As Extension()
+End Class
+
+<DataContract()> _
+Public Class GetUserExtensionsResult
+    <DataMember()> _
+    Public Property GetUserExtensionsResult() As Extension()
+End Class
+
+<DataContract()> _
+Public Class GetUserSettingsResult
+    <DataMember()> _
+    Public Property w() As userSettingsRequest
+End Class
+
+<DataContract()> _
+Public Class AddUserResult
+    <DataMember()> _
+    Public Property d() As UserResult
+End Class
+
+<DataContract()> _
+Public Class GetUserBillingResult
+    <DataMember()> _
+    Public Property GetUserBillingResult() As UserBillingRequest
+End Class
+
+<DataContract()> _
+Public Class GetAllItemsByNameResult
+    <DataMember()> _
+    Public Property GetAllItemsByNameResult() As List(Of Item)
+End Class
+
+<DataContract()> _
+Public Class GetAllActiveItemsResult
+    <DataMember()> _
+    Public Property GetAllActiveItemsResult() As List(Of Item)
+End Class
+
+<DataContract()> _
+Public Class GetAllHistoryItemsResult
+    <DataMember()> _
+    Public Property GetAllHistoryItemsResult() As List(Of Item)
+End Class
+
+<DataContract()> _
+Public Class GetItemLinkResult
+    <DataMember()> _
+    Public Property GetItemLinkResult() As List(Of Item)
+End Class
+
+<DataContract()> _
+Public Class GetOrigFailSyncResult
+    <DataMember()> _
+    Public Property GetOrigFailSyncResult() As List(Of Item)
 End Class

@@ -153,12 +153,12 @@ Public Class ProcessItems
 
                     Dim oAllItems As New GetAllItemsByNameResult
                     GetAllItemsByNameFromDB(oItem, oAllItems)
-                    If oAllItems.j.Count > 0 Then
+                    If oAllItems.GetAllItemsByNameResult.Count > 0 Then
                         Try
                             ' The test does not depend on oDBItem, so the file is queued once
                             ' however many server records match; the loop exits after the first
                             ' add.
-                            For Each oDBItem As Item In oAllItems.j
+                            For Each oDBItem As Item In oAllItems.GetAllItemsByNameResult
                                 Try
                                     If oItem2.item_name <> oItem.item_name Then
                                         Dim oWatcher As New WatcherObj
@@ -300,13 +300,13 @@ Public Class ProcessItems
                         ' When the server knows the name, its records are handled here and the
                         ' fallback delete below is skipped. With no records, the item built from
                         ' the local file is deleted instead.
-                        If oAllItems.j.Count > 0 Then
+                        If oAllItems.GetAllItemsByNameResult.Count > 0 Then
                             Dim iFailSyncCount As Integer = 0
                             Dim bMoreThanMax As Boolean = False
                             ' A single long OrigFailSyncBit on any record is enough to skip every
                             ' record of this file.
-                            For index = 0 To oAllItems.j.Count - 1
-                                Dim oItem = oAllItems.j(index)
+                            For index = 0 To oAllItems.GetAllItemsByNameResult.Count - 1
+                                Dim oItem = oAllItems.GetAllItemsByNameResult(index)
                                 Try
                                     If oItem.OrigFailSyncBit Is Nothing Then
                                     Else
@@ -326,9 +326,9 @@ Public Class ProcessItems
                                 GoTo goloop
                             End If
 
-                            For index = 0 To oAllItems.j.Count - 1
+                            For index = 0 To oAllItems.GetAllItemsByNameResult.Count - 1
                                 Try
-                                    Dim oItem = oAllItems.j(index)
+                                    Dim oItem = oAllItems.GetAllItemsByNameResult(index)
                                     ' In rename mode, only records whose source path differs from
                                     ' sFolder and whose source file still exists are removed.
                                     If bRenameMode Then
@@ -1203,8 +1203,7 @@ goloop:
     ''' </summary>
     Public Shared Function GetLocalPath(ByVal sLink As String) As String
         Try
-            Dim id As Guid = New Guid("72C24DD5-D70A-438B-8A42-98424B88AFB8")
-            Dim objShell As IWshRuntimeLibrary.WshShell = DirectCast(Activator.CreateInstance(Type.GetTypeFromCLSID(id)), IWshRuntimeLibrary.WshShell)
+            Dim objShell As IWshRuntimeLibrary.WshShell = DirectCast(CreateObject("WScript.Shell"), IWshRuntimeLibrary.WshShell)
             Dim objLink As IWshRuntimeLibrary.WshShortcut = DirectCast(objShell.CreateShortcut(sLink), IWshRuntimeLibrary.WshShortcut)
 
             Dim sPath As String = ""
