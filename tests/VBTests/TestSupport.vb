@@ -27,13 +27,47 @@ Public Module TestSupport
         Return Process.Start(exe, "120")
     End Function
 
+    ''' <summary>
+    ''' Sets or removes HKCU\SOFTWARE\Peldavan\Debug; removal covers both "KEY" and "KEY\", which Mono
+    ''' keeps apart within a process.
+    ''' </summary>
     Public Sub SetDebug(ByVal bOn As Boolean)
         If bOn Then
             Registry.SetValue(RootKey, "Debug", 1)
         Else
-            Using key As RegistryKey = Registry.CurrentUser.CreateSubKey("SOFTWARE\Peldavan")
-                key.DeleteValue("Debug", False)
-            End Using
+            For Each sKey As String In {"SOFTWARE\Peldavan", "SOFTWARE\Peldavan\"}
+                Using key As RegistryKey = Registry.CurrentUser.CreateSubKey(sKey)
+                    key.DeleteValue("Debug", False)
+                End Using
+            Next
         End If
     End Sub
+    ''' <summary>
+    ''' Writes a shell link (.lnk) whose LinkInfo holds sTarget as its local base path.
+    ''' </summary>
+    Public Sub MakeShortcut(ByVal sLink As String, ByVal sTarget As String)
+        Dim pathBytes() As Byte = Text.Encoding.UTF8.GetBytes(sTarget & vbNullChar & vbNullChar)
+        Using w As New BinaryWriter(File.Create(sLink))
+            w.Write(&H4C)
+            w.Write(New Guid("00021401-0000-0000-C000-000000000046").ToByteArray())
+            w.Write(2) 'HasLinkInfo
+            w.Write(New Byte(51) {})
+            w.Write(&H1C + pathBytes.Length) : w.Write(&H1C) : w.Write(1) : w.Write(0)
+            w.Write(&H1C) : w.Write(0) : w.Write(&H1C + pathBytes.Length - 1)
+            w.Write(pathBytes)
+        End Using
+    End Sub
+
+    Public Function NewFolder() As String
+        Dim sFolder As String = Path.Combine(Path.GetTempPath(), "peldavan-tests", Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(sFolder)
+        Return sFolder
+    End Function
+
+    Public Function NewFile(ByVal sFolder As String, ByVal sName As String, ByVal sText As String, Optional ByVal iAgeMinutes As Integer = 0) As String
+        Dim sFile As String = Path.Combine(sFolder, sName)
+        File.WriteAllText(sFile, sText)
+        File.SetLastWriteTime(sFile, Date.Now.AddMinutes(-iAgeMinutes))
+        Return sFile
+    End Function
 End Module
