@@ -71,8 +71,8 @@ Partial Module Initialize
                     If File.Exists(gblCloudActiveItemsFolder & "\" & oItem.item_name) AndAlso oItem.AIParentFile.ToString.Length > 0 Then
                         oItem.AIParentFile = ""
                         oItem.History = 0
-                        UpdateHistory(gblUser.email, gblUser.password, oItem)
-                        UpdateAIParentFile(gblUser.email, gblUser.password, oItem)
+                        FileSync.ItemFunctions.UpdateHistory(gblUser.email, gblUser.password, oItem)
+                        FileSync.ItemFunctions.UpdateAIParentFile(gblUser.email, gblUser.password, oItem)
                     End If
                 End If
 
@@ -129,12 +129,12 @@ Partial Module Initialize
 
                         If Not File.Exists(gblCloudActiveItemsFolder & "\" & hItem.item_name) Then
                             hItem.History = 1
-                            UpdateHistory(gblUser.email, gblUser.password, hItem)
+                            FileSync.ItemFunctions.UpdateHistory(gblUser.email, gblUser.password, hItem)
                         End If
                     Else
                         If Not File.Exists(gblCloudRelatedItemsFolder & "\" & hItem.AIParentFile & "\" & hItem.item_name) Then
                             hItem.History = 1
-                            UpdateHistory(gblUser.email, gblUser.password, hItem)
+                            FileSync.ItemFunctions.UpdateHistory(gblUser.email, gblUser.password, hItem)
                         End If
                     End If
                 End If
@@ -214,12 +214,12 @@ Partial Module Initialize
             If gblCloudSettingList.GetUserCloudSettingsResult(0).user_cloudsetting_id.ToString.Length > 10 Then
 
                 Dim finfo As New IO.FileInfo(oitem.item_path_details)
-                SetNewItemTagID(finfo, False, oitem, colResetTagIDWatcher, False, oitem.ItemTagID)
+                FileSync.ProcessItems.SetNewItemTagID(finfo, False, oitem, colResetTagIDWatcher, False, oitem.ItemTagID)
 
                 tag = FileSync.ProcessItems.ReadfileTag(finfo, True, True)
                 ' The tag is used as the CRC only when it is 1 to 29 characters long.
                 If tag.Length > 0 And tag.Length < 30 Then oitem.CRC = tag
-                AddToSyncFolder(gblUser.max_numrecentitems, oitem, colWatcher, colResetTagIDWatcher, True, False, False, "", False)
+                FileSync.ProcessItems.AddToSyncFolder(gblUser.max_numrecentitems, oitem, colWatcher, colResetTagIDWatcher, True, False, False, "", False)
                 finfo = Nothing
             End If
         Catch ex As Exception
@@ -229,7 +229,7 @@ Partial Module Initialize
         Try
             'This part is for system / drive items like My Computer or Downloads or Media folders
             If oitem.item_desc = "Local File" Then
-                ScanFolderAddLinksToAI(oitem, False, colWatcher, colResetTagIDWatcher, True, 1)
+                FileSync.ProcessItems.ScanFolderAddLinksToAI(oitem, False, colWatcher, colResetTagIDWatcher, True, 1)
             End If
         Catch ex As Exception
             WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))

@@ -152,7 +152,7 @@ Partial Module Initialize
 
                             ' Files under the Outlook temp path become "Email File". Only "Local
                             ' File" items get ScanFolderAddLinksToAI below.
-                            If FileInfo.FullName.Contains(gblOutlookTempPath) Then
+                            If gblOutlookTempPath.Length > 0 AndAlso FileInfo.FullName.Contains(gblOutlookTempPath) Then
                                 currItem.item_desc = "Email File"
                             Else
                                 currItem.item_desc = "Local File"
@@ -555,7 +555,7 @@ Partial Module Initialize
                                     ' under the Outlook temp path skip the window check.
                                     Thread.Sleep(Convert.ToInt16(gblUser.Timer_Delay))
                                     If IsFileStillOpen(LocalFile, "") = False Then
-                                        If FileInfo.FullName.Contains(gblOutlookTempPath) = False Then
+                                        If gblOutlookTempPath.Length = 0 OrElse FileInfo.FullName.Contains(gblOutlookTempPath) = False Then
                                             If IsWindowProcessStillOpen(FileInfo.Name) = False Then Return False
                                         End If
                                     End If

@@ -83,7 +83,7 @@ Partial Module Initialize
         Try
             Dim itemLocalPath = ""
             Dim myitem As IO.FileInfo
-            itemLocalPath = ProcessItems.GetLocalPath(e.FullPath)
+            itemLocalPath = FileSync.ProcessItems.GetLocalPath(e.FullPath)
             If Not File.Exists(itemLocalPath) Then
                 Return False
             End If
@@ -97,7 +97,7 @@ Partial Module Initialize
                         Return False
                     End If
                     If myitem.Extension.Length > 0 Then
-                        bExtentionExist = ProcessItems.CheckFileExtension(myitem.Extension, myitem.Name)
+                        bExtentionExist = FileSync.ProcessItems.CheckFileExtension(myitem.Extension, myitem.Name)
                     Else
                         bExtentionExist = False
                     End If
@@ -139,7 +139,7 @@ Partial Module Initialize
                 .item_path = oitem.item_path
             End With
             ' Fills the remaining fields from the local database, matched by name.
-            ProcessItems.GetItemByNameFromDB(oTempItem)
+            FileSync.ProcessItems.GetItemByNameFromDB(oTempItem)
         Catch ex As Exception
 
         End Try

@@ -235,10 +235,10 @@ Partial Module Initialize
 #Region "FileLizeERMNavigation"
 
 #Region "Sync folder"
-    Private Sub OnErrorSyncFolder(ByVal source As Object, ByVal e As ErrorEventArgs)
+    Private Sub OnErrorSyncFolder(ByVal source As Object, ByVal e As ErrorEventArgs) Handles watcherCloud.Error
         WriteLog("Watcher-OnErrorSync: " & Date.Now.ToString & " " & e.ToString)
     End Sub
-    Private Sub OnCreatedSyncFolder(ByVal source As Object, ByVal e As FileSystemEventArgs)
+    Private Sub OnCreatedSyncFolder(ByVal source As Object, ByVal e As FileSystemEventArgs) Handles watcherCloud.Created, watcherCloud.Changed
         If bProductionMode Then
             SearchQueue(e, ProcessType.ProcessActiveItemsFolderEvent)
         Else
@@ -246,7 +246,7 @@ Partial Module Initialize
         End If
     End Sub
 
-    Private Sub OnRenameSyncFolder(ByVal source As Object, ByVal e As FileSystemEventArgs)
+    Private Sub OnRenameSyncFolder(ByVal source As Object, ByVal e As FileSystemEventArgs) Handles watcherCloud.Renamed
         If bProductionMode Then
             SearchQueue(e, ProcessType.ProcessActiveItemsFolderEvent)
         Else
@@ -259,7 +259,7 @@ Partial Module Initialize
     ''' Created, changed and renamed events all take the same path, so a file touched several
     ''' times is checked against the queue each time.
     ''' </summary>
-    Private Sub OnCreated(ByVal source As Object, ByVal e As FileSystemEventArgs)
+    Private Sub OnCreated(ByVal source As Object, ByVal e As FileSystemEventArgs) Handles watcherRecent.Created
         If bProductionMode Then
             SearchQueue(e, ProcessType.ProcessEvent)
         Else
@@ -268,7 +268,7 @@ Partial Module Initialize
 
     End Sub
 
-    Private Sub OnChanged(ByVal source As Object, ByVal e As FileSystemEventArgs)
+    Private Sub OnChanged(ByVal source As Object, ByVal e As FileSystemEventArgs) Handles watcherRecent.Changed
         If bProductionMode Then
             SearchQueue(e, ProcessType.ProcessEvent)
         Else
@@ -276,7 +276,7 @@ Partial Module Initialize
         End If
     End Sub
 
-    Private Sub OnRenamed(ByVal source As Object, ByVal e As FileSystemEventArgs)
+    Private Sub OnRenamed(ByVal source As Object, ByVal e As FileSystemEventArgs) Handles watcherRecent.Renamed
         If bProductionMode Then
             SearchQueue(e, ProcessType.ProcessEvent)
         Else
@@ -308,7 +308,7 @@ Partial Module Initialize
             WriteLog("Error: " & Date.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
         End Try
     End Function
-    Private Sub OutlOnCreated(ByVal source As Object, ByVal e As FileSystemEventArgs)
+    Private Sub OutlOnCreated(ByVal source As Object, ByVal e As FileSystemEventArgs) Handles Outlwatcher.Created
         If bProductionMode Then
             ' The first attachment is accepted without comparison.
             If colOutlookAttach.Count = 0 Then
@@ -339,7 +339,7 @@ Partial Module Initialize
         End If
     End Sub
 
-    Private Sub OnError(ByVal source As Object, ByVal e As ErrorEventArgs)
+    Private Sub OnError(ByVal source As Object, ByVal e As ErrorEventArgs) Handles watcherRecent.Error, Outlwatcher.Error
         WriteLog("Watcher-OnError: " & Date.Now.ToString & " " & e.ToString)
     End Sub
 
