@@ -23,7 +23,8 @@ Public Class DorriNixTests
 
         userKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Peldavan\" & Environment.UserName & "\")
         rootKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Peldavan\")
-        Assert.Equal({"DID"}, userKey.GetValueNames())
+        Assert.Empty(userKey.GetValueNames().Intersect({"E1", "P1", "PV", "PVPATH"}))
+        Assert.Equal("x", userKey.GetValue("DID"))
         Assert.Null(rootKey.GetValue("Update"))
         Assert.Null(rootKey.GetValue("Version"))
         Assert.True(running.WaitForExit(5000))
