@@ -20,6 +20,7 @@ Module Common
     Public gblPwd As String = ""
     Public gblDeviceID As String = ""
     Public gblFileStartPath = "FileStart.exe"
+    Public gblHost = "www.peldavan.example"
     Public gblHost2 = "app.peldavan.example"
     Public gblCloudRelatedItemsFolder As String = ""
     Public gblCloudActiveItemsFolder As String = ""
@@ -53,6 +54,32 @@ Module Common
         Catch ex As Exception
         End Try
     End Sub
+    Public Function EncodePwd(ByVal sData As String) As String
+        Try
+            Dim encData_byte(sData.Length - 1) As Byte
+            encData_byte = System.Text.Encoding.UTF8.GetBytes(sData)
+            Dim encodedData = Convert.ToBase64String(encData_byte)
+            Return encodedData
+        Catch ex As Exception
+            WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
+            Return ""
+        End Try
+    End Function
+    Public Function base64Decode(ByVal sData As String) As String
+        Try
+            Dim encoder As New System.Text.UTF8Encoding()
+            Dim utf8Decode As System.Text.Decoder = encoder.GetDecoder()
+            Dim todecodeByte() As Byte = Convert.FromBase64String(sData)
+            Dim charCount As Integer = utf8Decode.GetCharCount(todecodeByte, 0, todecodeByte.Length)
+            Dim decodedChar(charCount - 1) As Char
+            utf8Decode.GetChars(todecodeByte, 0, todecodeByte.Length, decodedChar, 0)
+            Dim result As New [String](decodedChar)
+            Return result
+        Catch ex As Exception
+            WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
+            Return ""
+        End Try
+    End Function
     Public Sub SetDebugRegistry()
         Dim key As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Peldavan\", True)
         Try

@@ -187,7 +187,7 @@ Public Class frmFileWeb
     ''' Unless bExitApp is set, closing only minimizes, hides and cancels, so the app stays in the
     ''' tray. Every real exit path must set bExitApp before calling Close.
     ''' </summary>
-    Private Sub Form1_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles MyBase.FormClosing, MyBase.Closing
+    Private Sub Form1_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles MyBase.FormClosing
 
         Try
             If bExitApp Then

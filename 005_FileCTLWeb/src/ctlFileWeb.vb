@@ -132,7 +132,7 @@ Public Class ctlFileWeb
         If bPing = True Then
             Try
                 GetUserCloudSettings(Common.gblUser.email, Common.gblUser.password)
-                If bNewLogin = True Then
+                If bNewLogin = True OrElse GetCloud(Common.gProfile).Length = 0 Then
                     SetCloudFolder()
                 End If
                 GetAIFolder()

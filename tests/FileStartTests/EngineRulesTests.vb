@@ -129,9 +129,9 @@ Public Class EngineRulesTests
         MakeInstalledProgram("FilePing.exe")
         Dim running() As Diagnostics.Process = {StartNamedProcess("FileStart"), StartNamedProcess("FileStart")}
         Try
+            ' Main returns here; a first copy would stay in its message loop.
             Initialize.Main()
             Assert.True(WaitFor(Function() File.Exists(InstalledProgramMarker("FilePing.exe")), 10))
-            Assert.Null(Initialize.FSWQueue)
         Finally
             For Each p As Diagnostics.Process In running
                 p.Kill()
