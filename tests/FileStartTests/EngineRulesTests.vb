@@ -45,6 +45,7 @@ Public Class EngineRulesTests
     Public Sub Dispose() Implements IDisposable.Dispose
         Initialize.DestroyCloudWatcher()
         Initialize.DestroyRecentWatcher()
+        RemoveInstalledPrograms()
     End Sub
 
     ''' <summary>

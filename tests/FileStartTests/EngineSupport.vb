@@ -18,6 +18,12 @@ Public Module EngineSupport
     ''' <summary>
     ''' Stands in for an installed program: a script that leaves a marker file when it starts.
     ''' </summary>
+    Public Sub RemoveInstalledPrograms()
+        For Each sProgram As String In {"Fileweb.exe", "FilePing.exe", "PeldavanUpdater.exe"}
+            File.Delete(Path.Combine(InstallFolder, sProgram))
+        Next
+    End Sub
+
     Public Sub MakeInstalledProgram(ByVal sProgram As String)
         Directory.CreateDirectory(InstallFolder)
         File.Delete(InstalledProgramMarker(sProgram))

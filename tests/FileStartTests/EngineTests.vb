@@ -44,6 +44,7 @@ Public Class EngineFixture
         Initialize.DestroyRecentWatcher()
         Initialize.colWatcher.Clear()
         Initialize.colResetTagIDWatcher.Clear()
+        RemoveInstalledPrograms()
         Registry.SetValue(UserKey, "Alert", "False")
     End Sub
 End Class
