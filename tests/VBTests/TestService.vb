@@ -11,6 +11,8 @@ Public Module TestService
 
     Public Sub StartService()
         If oService IsNot Nothing Then Return
+        ' Windows always has HKCU\Software, which the dialog's Load opens; a new Mono registry has nothing.
+        Registry.CurrentUser.CreateSubKey("Software").Close()
         Dim listener As New Sockets.TcpListener(IPAddress.Loopback, 0)
         listener.Start()
         Dim port As Integer = CType(listener.LocalEndpoint, IPEndPoint).Port
