@@ -60,6 +60,20 @@ Public Class ItemFunctions
         End Try
     End Function
 
+    ''' <summary>
+    ''' CallService for a call whose reply is not used: True when it succeeds, False after logging
+    ''' the error.
+    ''' </summary>
+    Private Shared Function Succeeds(ByVal sURL As String, ByVal sMethod As String, ByVal email As String, ByVal pwd As String, ByVal oItem As Item, ByVal oResultType As Type) As Boolean
+        Try
+            CallService(sURL, sMethod, email, pwd, oItem, oResultType)
+        Catch ex As Exception
+            LogError(ex)
+            Return False
+        End Try
+        Return True
+    End Function
+
     Private Shared Function DeviceQuery(ByVal deviceId As String) As String
         Return "?device=" & Uri.EscapeDataString(deviceId)
     End Function
@@ -69,69 +83,33 @@ Public Class ItemFunctions
     End Sub
 
     Public Shared Function PingWS(ByVal email As String, ByVal pwd As String) As Boolean
-        Try
-            CallService(Common.WSItemServiceURL & "/ping", "GET", email, pwd, Nothing, Nothing)
-        Catch ex As Exception
-            LogError(ex)
-            Return False
-        End Try
-        Return True
+        Return Succeeds(Common.WSItemServiceURL & "/ping", "GET", email, pwd, Nothing, Nothing)
     End Function
 
     ''' <summary>
     ''' Sets the item's History (0 in a folder, 1 history only, 4 asked back) on the service.
     ''' </summary>
     Public Shared Function UpdateHistory(ByVal email As String, ByVal pwd As String, ByVal item As Item) As Boolean
-        Try
-            CallService(Common.WSItemServiceURL & "/item/history", "PUT", email, pwd, item, GetType(UpdateItemResult))
-        Catch ex As Exception
-            LogError(ex)
-            Return False
-        End Try
-        Return True
+        Return Succeeds(Common.WSItemServiceURL & "/item/history", "PUT", email, pwd, item, GetType(UpdateItemResult))
     End Function
 
     Public Shared Function UpdateAIParentFile(ByVal email As String, ByVal pwd As String, ByVal item As Item) As Boolean
-        Try
-            CallService(Common.WSItemServiceURL & "/item/aiparentfile", "PUT", email, pwd, item, GetType(UpdateItemResult))
-        Catch ex As Exception
-            LogError(ex)
-            Return False
-        End Try
-        Return True
+        Return Succeeds(Common.WSItemServiceURL & "/item/aiparentfile", "PUT", email, pwd, item, GetType(UpdateItemResult))
     End Function
 
     Public Shared Function UpdateItem(ByVal email As String, ByVal pwd As String, ByVal item As Item) As Boolean
-        Try
-            CallService(Common.WSItemServiceURL & "/item", "PUT", email, pwd, item, GetType(UpdateItemResult))
-        Catch ex As Exception
-            LogError(ex)
-            Return False
-        End Try
-        Return True
+        Return Succeeds(Common.WSItemServiceURL & "/item", "PUT", email, pwd, item, GetType(UpdateItemResult))
     End Function
 
     Public Shared Function UpdateFailSyncBit(ByVal email As String, ByVal pwd As String, ByVal item As Item) As Boolean
-        Try
-            CallService(Common.WSItemServiceURL & "/item/failsync", "PUT", email, pwd, item, GetType(UpdateItemFailedSyncResult))
-        Catch ex As Exception
-            LogError(ex)
-            Return False
-        End Try
-        Return True
+        Return Succeeds(Common.WSItemServiceURL & "/item/failsync", "PUT", email, pwd, item, GetType(UpdateItemFailedSyncResult))
     End Function
 
     ''' <summary>
     ''' The records tagged item.ItemTagID get item.NewItemTagID.
     ''' </summary>
     Public Shared Function UpdateItemTagIDInDB(ByVal email As String, ByVal pwd As String, ByVal item As Item) As Boolean
-        Try
-            CallService(Common.WSItemServiceURL & "/item/tagid", "PUT", email, pwd, item, GetType(UpdateItemTagIDResult))
-        Catch ex As Exception
-            LogError(ex)
-            Return False
-        End Try
-        Return True
+        Return Succeeds(Common.WSItemServiceURL & "/item/tagid", "PUT", email, pwd, item, GetType(UpdateItemTagIDResult))
     End Function
 
     ''' <summary>
@@ -154,33 +132,15 @@ Public Class ItemFunctions
     End Function
 
     Public Shared Function AddLinkItem(ByVal email As String, ByVal pwd As String, ByVal sActiveItemID As String, ByVal oLink As Item) As Boolean
-        Try
-            CallService(Common.WSItemServiceURL & "/item/" & Uri.EscapeDataString(sActiveItemID) & "/links", "POST", email, pwd, oLink, GetType(UpdateItemResult))
-        Catch ex As Exception
-            LogError(ex)
-            Return False
-        End Try
-        Return True
+        Return Succeeds(Common.WSItemServiceURL & "/item/" & Uri.EscapeDataString(sActiveItemID) & "/links", "POST", email, pwd, oLink, GetType(UpdateItemResult))
     End Function
 
     Public Shared Function DeleteItem(ByVal email As String, ByVal pwd As String, ByVal deviceId As String, ByVal sActiveItemID As String) As Boolean
-        Try
-            CallService(Common.WSItemServiceURL & "/item/" & Uri.EscapeDataString(sActiveItemID) & DeviceQuery(deviceId), "DELETE", email, pwd, Nothing, Nothing)
-        Catch ex As Exception
-            LogError(ex)
-            Return False
-        End Try
-        Return True
+        Return Succeeds(Common.WSItemServiceURL & "/item/" & Uri.EscapeDataString(sActiveItemID) & DeviceQuery(deviceId), "DELETE", email, pwd, Nothing, Nothing)
     End Function
 
     Public Shared Function DeleteAllLinkItems(ByVal email As String, ByVal pwd As String, ByVal deviceId As String, ByVal sItemID As String) As Boolean
-        Try
-            CallService(Common.WSItemServiceURL & "/item/" & Uri.EscapeDataString(sItemID) & "/links" & DeviceQuery(deviceId), "DELETE", email, pwd, Nothing, Nothing)
-        Catch ex As Exception
-            LogError(ex)
-            Return False
-        End Try
-        Return True
+        Return Succeeds(Common.WSItemServiceURL & "/item/" & Uri.EscapeDataString(sItemID) & "/links" & DeviceQuery(deviceId), "DELETE", email, pwd, Nothing, Nothing)
     End Function
 
     ''' <summary>
