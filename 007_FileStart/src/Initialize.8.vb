@@ -25,13 +25,14 @@ Partial Module Initialize
     Friend Function StartWatch() As Boolean
         Try
             ' PVPATH is stored base64-encoded by the web-pane control when the cloud folder is found.
-            gblCloudActiveItemsFolder = base64Decode(CStr(My.Computer.Registry.GetValue(pubRegKey & GetProfile(), "PVPATH", "")))
+            ' Its "\" become the system's separator, as a watcher needs them.
+            gblCloudActiveItemsFolder = base64Decode(CStr(My.Computer.Registry.GetValue(pubRegKey & GetProfile(), "PVPATH", ""))).Replace("\"c, Path.DirectorySeparatorChar)
             If gblCloudActiveItemsFolder.Length < 1 Then Return False
             gblCloudRelatedItemsFolder = gblCloudActiveItemsFolder & "\(Related Items)"
             Directory.CreateDirectory(gblCloudRelatedItemsFolder)
             gblTempFolder = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Peldavan\Peldavan\temp"
             Directory.CreateDirectory(gblTempFolder)
-            gblOutlookTempPath = GetOutlookTempPath()
+            gblOutlookTempPath = GetOutlookTempPath().Replace("\"c, Path.DirectorySeparatorChar)
             gblBoxEditPath = CStr(My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\Box\Box Edit", "Path", "")).ToUpper
             gblMaxSize = 104857600 '100 MB
 
@@ -52,7 +53,7 @@ Partial Module Initialize
     ''' The shortcuts Windows writes for opened files (SpecialFolder.Recent on Windows).
     ''' </summary>
     Private Function GetRecentFolder() As String
-        Return Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Microsoft\Windows\Recent"
+        Return Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Microsoft", "Windows", "Recent")
     End Function
 
     Friend Sub WatchRecentItems()
@@ -177,7 +178,8 @@ Partial Module Initialize
 
     ''' <summary>
     ''' Processes the shortcuts in the recent items that no event brought in: on the first scan the
-    ''' user's maximum of the newest ones, later those written since the last scan.
+    ''' user's maximum of the newest ones, later those written since the last scan. A file that is
+    ''' already watched was brought in by its event and is skipped.
     ''' </summary>
     Friend Sub ScanRecentItems(ByVal bFirstScan As Boolean)
         Try
@@ -190,6 +192,7 @@ Partial Module Initialize
             End If
             dtLastRecentScan = dtScan
             For Each fi As FileInfo In aryLinks
+                If SearchFileInCollection(Path.GetFileName(FileSync.ProcessItems.GetLocalPath(fi.FullName)), colWatcher) Then Continue For
                 ProcessEvent(New FileSystemEventArgs(WatcherChangeTypes.Created, fi.DirectoryName, fi.Name), False, "", 0, True)
             Next
         Catch ex As Exception

@@ -217,9 +217,11 @@ Public Class ItemFunctions
     End Function
 
     ''' <summary>
-    ''' The items whose copy to their original path failed. errmsg gets the error's message.
+    ''' The items whose copy to their original path failed. errmsg gets the error's message, and
+    ''' is empty after a call that succeeds.
     ''' </summary>
     Public Shared Function GetOrigFailSync(ByVal email As String, ByVal pwd As String, ByVal deviceId As String, ByRef col As GetOrigFailSyncResult, ByRef errmsg As String) As Boolean
+        errmsg = ""
         Try
             col = CallService(Common.WSItemServiceURL & "/items/origfailsync" & DeviceQuery(deviceId), "GET", email, pwd, Nothing, GetType(GetOrigFailSyncResult))
         Catch ex As Exception

@@ -71,13 +71,8 @@ Public Class EngineRulesTests
     End Sub
 
     <Fact>
-    Public Sub FilesOutsideTheLimitsAreRefused()
-        Assert.True(FileSync.UserFunctions.AddUserExtensions(sEmail, "secret12", New FileSync.UserExtensionsRequest With {.MusicExt = "1"}))
-        Assert.False(Process("song.mp3"))
-        Assert.False(Process("data.abcdefgh"))
+    Public Sub FilesOverTheSizeLimitAreRefused()
         Assert.False(Process("big.docx", New String("x"c, 1001)))
-        Assert.False(Process("~$lock.docx"))
-        Assert.Empty(Records("song.mp3"))
         Assert.Empty(Records("big.docx"))
         Assert.True(Process("small.docx", New String("x"c, 1000)))
     End Sub

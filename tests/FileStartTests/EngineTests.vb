@@ -5,8 +5,8 @@ Imports FileSync.Common
 
 ''' <summary>
 ''' FileStart's engine started once by its own Main, as the program starts: stored credentials, the
-''' active items folder stored by the web-pane control (PVPATH), balloons on, Outlook's attachments
-''' folder and the install folder with stand-ins for FileWeb and FilePing.
+''' active items folder stored by the web-pane control (PVPATH, written as the control writes it), balloons
+''' on, Outlook's attachments folder and the install folder with stand-ins for FileWeb and FilePing.
 ''' </summary>
 Public Class EngineFixture
     Implements IDisposable
@@ -26,9 +26,9 @@ Public Class EngineFixture
         MakeInstalledProgram("FilePing.exe")
         Registry.SetValue(UserKey, "E1", Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(Email)))
         Registry.SetValue(UserKey, "P1", Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("secret12")))
-        Registry.SetValue(UserKey, "PVPATH", Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(Active)))
+        Registry.SetValue(UserKey, "PVPATH", Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(Path.Combine(Root, "Dropbox") & "\(Recent Items)")))
         Registry.SetValue(UserKey, "Alert", "True")
-        Registry.SetValue("HKEY_CURRENT_USER\Software\Microsoft\Office\15.0\Outlook\Security", "OutlookSecureTempFolder", Outlook)
+        Registry.SetValue("HKEY_CURRENT_USER\Software\Microsoft\Office\15.0\Outlook\Security", "OutlookSecureTempFolder", Root & "\Outlook")
 
         Dim oMain As New Thread(AddressOf Initialize.Main)
         oMain.IsBackground = True
@@ -91,6 +91,21 @@ Public Class EngineTests
         Assert.Equal(sFile, oItem.item_path_details)
         Dim sTag As String = FileSync.ProcessItems.ValidateTags(FileSync.ProcessItems.ReadfileTag(New FileInfo(Path.Combine(f.Active, sName)), "")).Trim
         Assert.Equal(oItem.ItemTagID, sTag)
+    End Sub
+
+    <Fact>
+    Public Sub FileHeldOpenIsBroughtInByItsEventAndNotAgainByTheScan()
+        Dim sFile As String = NewFile(f.Root, "held-" & Guid.NewGuid().ToString("N").Substring(0, 8) & ".docx", "open in an editor")
+        Dim sName As String = Path.GetFileName(sFile)
+        Using fs As New FileStream(sFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+            ' Moved in whole, the shortcut raises one event: Mono raises a new file's Created and Changed on two threads at once.
+            MakeShortcut(sFile & ".lnk", sFile)
+            File.Move(sFile & ".lnk", Path.Combine(f.Recent, "peldavan-test-" & sName & ".lnk"))
+            Assert.True(WaitFor(Function() sName.Equals(Registry.GetValue(UserKey, "Bubble", Nothing))), "not announced")
+            Registry.SetValue(UserKey, "Bubble", "")
+            Thread.Sleep(12000)
+            Assert.NotEqual(sName, Registry.GetValue(UserKey, "Bubble", Nothing))
+        End Using
     End Sub
 
     <Fact>

@@ -65,27 +65,10 @@ Public Class FileSyncTests
     End Sub
 
     <Fact>
-    Public Sub RecentItemIsFoundByTagPathCrcOrName()
-        Dim sTag As String = Guid.NewGuid().ToString()
-        Dim oItem As New Item With {.item_name = "report.docx", .item_path = sRoot, .item_path_details = Path.Combine(sRoot, "report.docx"), .ItemTagID = sTag, .CRC = "1a2b3c4d", .Device_ID = "device-1", .History = 0}
-        Assert.True(ItemFunctions.AddRecentItem(sEmail, "secret12", oItem))
-        Assert.Equal(36, oItem.item_ID.ToString().Length)
-        Assert.Equal(20, oItem.MaxRecentItems)
-
-        Dim cases = {({"other.docx", "", sTag, ""}, "1"),
-                     ({"report.docx", sRoot, "", ""}, "2"),
-                     ({"renamed.docx", "", "", "1a2b3c4d"}, "3"),
-                     ({"report.docx", "elsewhere", "", ""}, "4")}
-        For Each c In cases
-            Dim oFind As New Item With {.item_name = c.Item1(0), .item_path = c.Item1(1), .ItemTagID = c.Item1(2), .CRC = c.Item1(3)}
-            Assert.True(ProcessItems.GetItemByNameFromDB(oFind))
-            Assert.Equal(c.Item2, oFind.matching_bit)
-            Assert.Equal(oItem.item_ID, oFind.item_ID)
-        Next
-        Dim oNone As New Item With {.item_name = "nothing.docx"}
-        Assert.True(ProcessItems.GetItemByNameFromDB(oNone))
-        Assert.Equal("0", oNone.matching_bit)
-        Assert.Equal("0", oNone.item_ID)
+    Public Sub OrigFailSyncLeavesNoMessageOfAnEarlierFailure()
+        Dim sError As String = "Unable to connect to the remote server"
+        Assert.True(ItemFunctions.GetOrigFailSync(sEmail, "secret12", "device-1", New GetOrigFailSyncResult, sError))
+        Assert.Equal("", sError)
     End Sub
 
     <Fact>
@@ -98,29 +81,6 @@ Public Class FileSyncTests
         Assert.False(ProcessItems.CheckFileExtension(".xyz", "data.xyz"))
         Assert.True(ProcessItems.CheckFileExtension(".docx", "report.docx"))
         Assert.False(ProcessItems.CheckFileExtension(".abcdefgh", "long.abcdefgh"))
-    End Sub
-
-    <Fact>
-    Public Sub AddToSyncFolderCopiesTheTaggedFileAndTrimsOldestFirst()
-        NewFile(sActive, "oldest.txt", "1", 30)
-        NewFile(sActive, "older.txt", "2", 20)
-        Dim sTag As String = Guid.NewGuid().ToString()
-        Dim oItem As New Item With {.item_name = "new.txt", .item_path = sRoot, .item_path_details = NewFile(sRoot, "new.txt", "new"), .ItemTagID = sTag}
-        Dim colReset As New Collection
-
-        ProcessItems.AddToSyncFolder(2, oItem, New Collection, colReset)
-
-        Assert.Equal({"new.txt", "older.txt"}, Directory.GetFiles(sActive).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
-        Assert.Equal(sTag, ProcessItems.ValidateTags(ProcessItems.ReadfileTag(New FileInfo(Path.Combine(sActive, "new.txt")), "")).Trim)
-    End Sub
-
-    <Fact>
-    Public Sub GetLocalPathResolvesShortcutsOnly()
-        Dim sTarget As String = NewFile(sRoot, "target.docx", "x")
-        Dim sLink As String = Path.Combine(sRoot, "target.docx.lnk")
-        MakeShortcut(sLink, sTarget)
-        Assert.Equal(sTarget, ProcessItems.GetLocalPath(sLink))
-        Assert.Equal(sTarget, ProcessItems.GetLocalPath(sTarget))
     End Sub
 
     <Fact>

@@ -231,11 +231,26 @@ Public Class FileWebTests
         Dim f As FileWeb.frmFileWeb = ShowFileWeb()
         f.SetBounds(150, 120, 700, 500)
         f.Close()
-        Assert.False(f.Visible)
-        Assert.False(f.IsDisposed)
 
         f = ShowFileWeb()
         Assert.Equal(New Drawing.Rectangle(150, 120, 700, 500), f.Bounds)
+    End Sub
+
+    ''' <summary>
+    ''' "Open Peldavan" is left out: Mono raises Load again when a handle is rebuilt, and the runner's
+    ''' arguments make that Load leave the taskbar while minimized, which hangs without a window manager.
+    ''' </summary>
+    <Fact>
+    Public Sub ClosingOnlyHidesTheWindowAndTheTrayMenusExitClosesIt()
+        SetUpDropbox()
+        Dim f As FileWeb.frmFileWeb = ShowFileWeb()
+        f.Close()
+        Assert.False(f.Visible)
+        Assert.False(f.IsDisposed)
+        CType(GetType(FileWeb.frmFileWeb).GetProperty("ExitToolStripMenuItem", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f), ToolStripMenuItem).PerformClick()
+        Assert.True(f.IsDisposed)
+        ' Takes the quit that Exit posts, which would end the next test's dialog loop.
+        Application.DoEvents()
     End Sub
 
     <Fact>
