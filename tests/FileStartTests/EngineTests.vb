@@ -98,9 +98,11 @@ Public Class EngineTests
         Dim sFile As String = NewFile(f.Root, "held-" & Guid.NewGuid().ToString("N").Substring(0, 8) & ".docx", "open in an editor")
         Dim sName As String = Path.GetFileName(sFile)
         Using fs As New FileStream(sFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
-            ' Moved in whole, the shortcut raises one event: Mono raises a new file's Created and Changed on two threads at once.
-            MakeShortcut(sFile & ".lnk", sFile)
-            File.Move(sFile & ".lnk", Path.Combine(f.Recent, "peldavan-test-" & sName & ".lnk"))
+            ' Moved in whole within its file system, the shortcut raises one event: Mono raises a new file's Created and
+            ' Changed on two threads at once.
+            Dim sLink As String = Path.Combine(Path.GetDirectoryName(f.Recent), "peldavan-test-" & sName & ".lnk")
+            MakeShortcut(sLink, sFile)
+            File.Move(sLink, Path.Combine(f.Recent, Path.GetFileName(sLink)))
             Assert.True(WaitFor(Function() sName.Equals(Registry.GetValue(UserKey, "Bubble", Nothing))), "not announced")
             Registry.SetValue(UserKey, "Bubble", "")
             Thread.Sleep(12000)
