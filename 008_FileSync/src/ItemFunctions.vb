@@ -61,12 +61,12 @@ Public Class ItemFunctions
     End Function
 
     ''' <summary>
-    ''' CallService for a call whose reply is not used: True when it succeeds, False after logging
-    ''' the error.
+    ''' CallService: True when it succeeds, with the reply in oResult when one is asked for; False,
+    ''' oResult untouched, after logging the error.
     ''' </summary>
-    Private Shared Function Succeeds(ByVal sURL As String, ByVal sMethod As String, ByVal email As String, ByVal pwd As String, ByVal oItem As Item, ByVal oResultType As Type) As Boolean
+    Private Shared Function Succeeds(ByVal sURL As String, ByVal sMethod As String, ByVal email As String, ByVal pwd As String, ByVal oItem As Item, ByVal oResultType As Type, Optional ByRef oResult As Object = Nothing) As Boolean
         Try
-            CallService(sURL, sMethod, email, pwd, oItem, oResultType)
+            oResult = CallService(sURL, sMethod, email, pwd, oItem, oResultType)
         Catch ex As Exception
             LogError(ex)
             Return False
@@ -177,43 +177,19 @@ Public Class ItemFunctions
     ''' All records with the item's name, or, when the name is empty, with its CRC.
     ''' </summary>
     Public Shared Function GetAllItemsByName(ByVal email As String, ByVal pwd As String, ByVal item As Item, ByRef coll As Object) As Boolean
-        Try
-            coll = CallService(Common.WSItemServiceURL & "/items/byname", "POST", email, pwd, item, GetType(GetAllItemsByNameResult))
-        Catch ex As Exception
-            LogError(ex)
-            Return False
-        End Try
-        Return True
+        Return Succeeds(Common.WSItemServiceURL & "/items/byname", "POST", email, pwd, item, GetType(GetAllItemsByNameResult), coll)
     End Function
 
     Public Shared Function GetAllHistoryItems(ByVal email As String, ByVal pwd As String, ByVal deviceId As String, ByVal iHistory As Integer, ByRef coll As Object) As Boolean
-        Try
-            coll = CallService(Common.WSItemServiceURL & "/items/history" & DeviceQuery(deviceId) & "&history=" & iHistory, "GET", email, pwd, Nothing, GetType(GetAllHistoryItemsResult))
-        Catch ex As Exception
-            LogError(ex)
-            Return False
-        End Try
-        Return True
+        Return Succeeds(Common.WSItemServiceURL & "/items/history" & DeviceQuery(deviceId) & "&history=" & iHistory, "GET", email, pwd, Nothing, GetType(GetAllHistoryItemsResult), coll)
     End Function
 
     Public Shared Function GetAllActiveItems(ByVal email As String, ByVal pwd As String, ByVal deviceId As String, ByRef coll As Object) As Boolean
-        Try
-            coll = CallService(Common.WSItemServiceURL & "/items/active" & DeviceQuery(deviceId), "GET", email, pwd, Nothing, GetType(GetAllActiveItemsResult))
-        Catch ex As Exception
-            LogError(ex)
-            Return False
-        End Try
-        Return True
+        Return Succeeds(Common.WSItemServiceURL & "/items/active" & DeviceQuery(deviceId), "GET", email, pwd, Nothing, GetType(GetAllActiveItemsResult), coll)
     End Function
 
     Public Shared Function GetAllLinkItems(ByVal email As String, ByVal pwd As String, ByVal deviceId As String, ByVal sActiveItemID As String, ByRef coll As Object) As Boolean
-        Try
-            coll = CallService(Common.WSItemServiceURL & "/item/" & Uri.EscapeDataString(sActiveItemID) & "/links" & DeviceQuery(deviceId), "GET", email, pwd, Nothing, GetType(GetItemLinkResult))
-        Catch ex As Exception
-            LogError(ex)
-            Return False
-        End Try
-        Return True
+        Return Succeeds(Common.WSItemServiceURL & "/item/" & Uri.EscapeDataString(sActiveItemID) & "/links" & DeviceQuery(deviceId), "GET", email, pwd, Nothing, GetType(GetItemLinkResult), coll)
     End Function
 
     ''' <summary>
