@@ -93,10 +93,9 @@ Public Class UserFunctions
                 request.Method = "GET"
                 request.ContentType = "application/json"
 
-                ' A fresh WebProxy has no address, and UseDefaultCredentials sends the Windows
-                ' login if a proxy asks for authentication.
-                Dim myProxy As New System.Net.WebProxy()
-                myProxy.UseDefaultCredentials = True
+                ' The system's proxy, which sends the Windows login if it asks for authentication.
+                Dim myProxy As IWebProxy = WebRequest.GetSystemWebProxy()
+                myProxy.Credentials = CredentialCache.DefaultCredentials
                 request.Proxy() = myProxy
                 Try
                     ServicePointManager.ServerCertificateValidationCallback = _
@@ -183,14 +182,14 @@ Public Class UserFunctions
             request.Method = "POST"
             request.ContentType = "application/json"
 
-            Dim myProxy As New System.Net.WebProxy()
-            myProxy.UseDefaultCredentials = True
+            Dim myProxy As IWebProxy = WebRequest.GetSystemWebProxy()
+            myProxy.Credentials = CredentialCache.DefaultCredentials
             request.Proxy() = myProxy
 
             Dim sCredentials As String = ""
-            ' The header value is an XML fragment built by joining strings. The email and password
-            ' are placed into it exactly as given.
-            sCredentials = "<Credentials><email>" + email + "</email><password>" + pwd + "</password></Credentials>"
+            ' The header value is an XML fragment built by joining strings, with the email and
+            ' password escaped as XML text.
+            sCredentials = "<Credentials><email>" + System.Security.SecurityElement.Escape(email) + "</email><password>" + System.Security.SecurityElement.Escape(pwd) + "</password></Credentials>"
             request.Headers.Add("PeldavanCredentials", sCredentials)
 
             ' begin make the webreuqest
@@ -291,12 +290,12 @@ Public Class UserFunctions
             request.Method = "GET"
             request.ContentType = "application/json"
 
-            Dim myProxy As New System.Net.WebProxy()
-            myProxy.UseDefaultCredentials = True
+            Dim myProxy As IWebProxy = WebRequest.GetSystemWebProxy()
+            myProxy.Credentials = CredentialCache.DefaultCredentials
             request.Proxy() = myProxy
 
             Dim sCredentials As String = ""
-            sCredentials = "<Credentials><email>" + email + "</email><password>" + pwd + "</password></Credentials>"
+            sCredentials = "<Credentials><email>" + System.Security.SecurityElement.Escape(email) + "</email><password>" + System.Security.SecurityElement.Escape(pwd) + "</password></Credentials>"
             request.Headers.Add("PeldavanCredentials", sCredentials)
 
             Try

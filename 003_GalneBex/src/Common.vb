@@ -126,9 +126,10 @@ Module Common
         Try
             OpenFile()
             streamWriter.WriteLine(strComments)
-            CloseFile()
         Catch ex As Exception
 
+        Finally
+            CloseFile()
         End Try
     End Sub
 

@@ -125,8 +125,9 @@ Public Class frmLogin
         key = Registry.CurrentUser.OpenSubKey("SOFTWARE\Peldavan\", True)
         Try
             If key Is Nothing Then
-                key = Registry.CurrentUser.OpenSubKey("Software\", True)
-                key = key.CreateSubKey("Peldavan")
+                Using softwareKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\", True)
+                    key = softwareKey.CreateSubKey("Peldavan")
+                End Using
             End If
             ' The value is written through the full path in pubRegKey, not through key.
             My.Computer.Registry.SetValue(pubRegKey, "GalneBex.dll", sBuild)
@@ -143,7 +144,7 @@ Public Class frmLogin
         Try
             sErrorMsg = ""
             If GetUser(sErrorMsg) Then
-                WriteRegistry(txtEmail.Text, txtPwd.Text)
+                WriteRegistry(Trim(txtEmail.Text), Trim(txtPwd.Text))
                 LaunchFileStart() 'launch FileStart if it is not already running
                 ' DialogResult is set before Close, so a caller showing this form modally sees OK.
                 ' Application.Exit then ends the message loop as well.
@@ -339,12 +340,13 @@ Public Class frmLogin
         key = Registry.CurrentUser.OpenSubKey("SOFTWARE\Peldavan\", True)
         Try
             If key Is Nothing Then
-                key = Registry.CurrentUser.OpenSubKey("Software\", True)
-                key = key.CreateSubKey("Peldavan")
+                Using softwareKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\", True)
+                    key = softwareKey.CreateSubKey("Peldavan")
+                End Using
             End If
             ' Credentials are stored in a subkey named after the Windows user name, so each
             ' Windows account keeps its own E1/P1 pair.
-            key.CreateSubKey(sLoginName)
+            key.CreateSubKey(sLoginName).Close()
             ' Both the email and the password pass through EncodePwd before storage.
             My.Computer.Registry.SetValue(pubRegKey & sLoginName, "E1", EncodePwd(email))
             My.Computer.Registry.SetValue(pubRegKey & sLoginName, "P1", EncodePwd(password))

@@ -23,12 +23,12 @@ Public Class ItemFunctions
             request = CType(WebRequest.Create(sURL), HttpWebRequest)
             request.Method = sMethod
             request.ContentType = "application/json"
-            Dim proxy As New System.Net.WebProxy
-            proxy.UseDefaultCredentials = True
+            Dim proxy As IWebProxy = WebRequest.GetSystemWebProxy()
+            proxy.Credentials = CredentialCache.DefaultCredentials
             request.Proxy = proxy
 
             Dim strHeaderCredentials As String = ""
-            strHeaderCredentials = "<Credentials><email>" + email + "</email><password>" + pwd + "</password></Credentials>"
+            strHeaderCredentials = "<Credentials><email>" + System.Security.SecurityElement.Escape(email) + "</email><password>" + System.Security.SecurityElement.Escape(pwd) + "</password></Credentials>"
             request.Headers.Add("PeldavanCredentials", strHeaderCredentials)
 
             If oItem IsNot Nothing Then

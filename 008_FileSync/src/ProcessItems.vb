@@ -1313,11 +1313,12 @@ goloop:
             ' Ext keeps its leading dot, which is the form of extension keys under
             ' HKEY_CLASSES_ROOT. Without a "Content Type" value the result is
             ' "application/unknown"; on error it is "".
-            Dim regKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey(Ext)
-            If regKey IsNot Nothing AndAlso regKey.GetValue("Content Type") IsNot Nothing Then
-                mimeType = regKey.GetValue("Content Type").ToString()
+            Using regKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey(Ext)
+                If regKey IsNot Nothing AndAlso regKey.GetValue("Content Type") IsNot Nothing Then
+                    mimeType = regKey.GetValue("Content Type").ToString()
 
-            End If
+                End If
+            End Using
             Return mimeType
         Catch ex As Exception
             WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))

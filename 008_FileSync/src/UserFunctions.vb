@@ -81,16 +81,15 @@ Public Class UserFunctions
             request.Method = "GET"
             ' A GET sends no body, so this ContentType only labels the request.
             request.ContentType = "application/json"
-            Dim proxy As New System.Net.WebProxy
-            ' The proxy has no address, so it bypasses any proxy and sends the request directly
-            ' with the current user's credentials.
-            proxy.UseDefaultCredentials = True
+            ' The system's proxy, which sends the current user's credentials if it asks for them.
+            Dim proxy As IWebProxy = WebRequest.GetSystemWebProxy()
+            proxy.Credentials = CredentialCache.DefaultCredentials
             request.Proxy = proxy
 
             Dim strHeaderCredentials As String = ""
             ' Every request carries the email and password in this header. No session or token is
             ' kept, so each call re-authenticates.
-            strHeaderCredentials = "<Credentials><email>" + email + "</email><password>" + pwd + "</password></Credentials>"
+            strHeaderCredentials = "<Credentials><email>" + System.Security.SecurityElement.Escape(email) + "</email><password>" + System.Security.SecurityElement.Escape(pwd) + "</password></Credentials>"
             request.Headers.Add("PeldavanCredentials", strHeaderCredentials)
             ' HttpWebRequest throws WebException for error statuses, so a rejected login or server
             ' error is logged here and the method returns False before any parsing.
@@ -152,12 +151,12 @@ Public Class UserFunctions
             request = CType(WebRequest.Create(Common.WSUserServiceSettingsURL), HttpWebRequest)
             request.Method = "GET"
             request.ContentType = "application/json"
-            Dim proxy As New System.Net.WebProxy
-            proxy.UseDefaultCredentials = True
+            Dim proxy As IWebProxy = WebRequest.GetSystemWebProxy()
+            proxy.Credentials = CredentialCache.DefaultCredentials
             request.Proxy = proxy
 
             Dim strHeaderCredentials As String = ""
-            strHeaderCredentials = "<Credentials><email>" + email + "</email><password>" + pwd + "</password></Credentials>"
+            strHeaderCredentials = "<Credentials><email>" + System.Security.SecurityElement.Escape(email) + "</email><password>" + System.Security.SecurityElement.Escape(pwd) + "</password></Credentials>"
             request.Headers.Add("PeldavanCredentials", strHeaderCredentials)
             Try
                 response = CType(request.GetResponse, HttpWebResponse)
@@ -218,9 +217,7 @@ Public Class UserFunctions
         Dim regKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\Peldavan\", True)
         Try
             If Not regKey Is Nothing Then
-                ' DeleteValue throws when no Debug value exists. That exception is logged, so each
-                ' call for a user who has no flag adds a log entry.
-                regKey.DeleteValue("Debug")
+                regKey.DeleteValue("Debug", False)
                 regKey.Close()
             End If
         Catch ex As Exception
@@ -236,8 +233,9 @@ Public Class UserFunctions
                 If regKey Is Nothing Then
                     ' Registry key names are case-insensitive, so "Software\" opens the same key
                     ' as "SOFTWARE\" above.
-                    regKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\", True)
-                    regKey = regKey.CreateSubKey("Peldavan")
+                    Using softwareKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\", True)
+                        regKey = softwareKey.CreateSubKey("Peldavan")
+                    End Using
                 End If
                 ' Debug is written through Common.pubRegKey, not through regKey, so that path
                 ' decides where the value lands; regKey only makes sure HKCU\Software\Peldavan
@@ -272,12 +270,12 @@ Public Class UserFunctions
             request = CType(WebRequest.Create(Common.WSUserServiceURL), HttpWebRequest)
             request.Method = "GET"
             request.ContentType = "application/json"
-            Dim proxy As New System.Net.WebProxy
-            proxy.UseDefaultCredentials = True
+            Dim proxy As IWebProxy = WebRequest.GetSystemWebProxy()
+            proxy.Credentials = CredentialCache.DefaultCredentials
             request.Proxy = proxy
 
             Dim strHeaderCredentials As String = ""
-            strHeaderCredentials = "<Credentials><email>" + email + "</email><password>" + pwd + "</password></Credentials>"
+            strHeaderCredentials = "<Credentials><email>" + System.Security.SecurityElement.Escape(email) + "</email><password>" + System.Security.SecurityElement.Escape(pwd) + "</password></Credentials>"
             request.Headers.Add("PeldavanCredentials", strHeaderCredentials)
             Try
                 response = CType(request.GetResponse, HttpWebResponse)
@@ -363,12 +361,12 @@ Public Class UserFunctions
             request.Method = "POST"
             request.ContentType = "application/json"
 
-            Dim proxy As New System.Net.WebProxy
-            proxy.UseDefaultCredentials = True
+            Dim proxy As IWebProxy = WebRequest.GetSystemWebProxy()
+            proxy.Credentials = CredentialCache.DefaultCredentials
             request.Proxy = proxy
 
             Dim strHeaderCredentials As String = ""
-            strHeaderCredentials = "<Credentials><email>" + email + "</email><password>" + pwd + "</password></Credentials>"
+            strHeaderCredentials = "<Credentials><email>" + System.Security.SecurityElement.Escape(email) + "</email><password>" + System.Security.SecurityElement.Escape(pwd) + "</password></Credentials>"
             request.Headers.Add("PeldavanCredentials", strHeaderCredentials)
             Dim ms As New MemoryStream
             Dim json = New Json.DataContractJsonSerializer(GetType(UserRequest))
@@ -431,12 +429,12 @@ Public Class UserFunctions
             request = CType(WebRequest.Create(Common.WSUserBillingURL), HttpWebRequest)
             request.Method = "GET"
             request.ContentType = "application/json"
-            Dim proxy As New System.Net.WebProxy
-            proxy.UseDefaultCredentials = True
+            Dim proxy As IWebProxy = WebRequest.GetSystemWebProxy()
+            proxy.Credentials = CredentialCache.DefaultCredentials
             request.Proxy = proxy
 
             Dim strHeaderCredentials As String = ""
-            strHeaderCredentials = "<Credentials><email>" + email + "</email><password>" + pwd + "</password></Credentials>"
+            strHeaderCredentials = "<Credentials><email>" + System.Security.SecurityElement.Escape(email) + "</email><password>" + System.Security.SecurityElement.Escape(pwd) + "</password></Credentials>"
             request.Headers.Add("PeldavanCredentials", strHeaderCredentials)
             Try
                 response = CType(request.GetResponse, HttpWebResponse)
@@ -488,11 +486,11 @@ Public Class UserFunctions
             request.Method = "PUT"
             request.ContentType = "application/json"
 
-            Dim proxy As New System.Net.WebProxy
-            proxy.UseDefaultCredentials = True
+            Dim proxy As IWebProxy = WebRequest.GetSystemWebProxy()
+            proxy.Credentials = CredentialCache.DefaultCredentials
             request.Proxy = proxy
             Dim strHeaderCredentials As String = ""
-            strHeaderCredentials = "<Credentials><email>" + email + "</email><password>" + pwd + "</password></Credentials>"
+            strHeaderCredentials = "<Credentials><email>" + System.Security.SecurityElement.Escape(email) + "</email><password>" + System.Security.SecurityElement.Escape(pwd) + "</password></Credentials>"
             request.Headers.Add("PeldavanCredentials", strHeaderCredentials)
 
             Dim ms As New MemoryStream
@@ -553,12 +551,12 @@ Public Class UserFunctions
             request = CType(WebRequest.Create(Common.WSGetUserExtensionServiceURL), HttpWebRequest)
             request.Method = "GET"
             request.ContentType = "application/json"
-            Dim proxy As New System.Net.WebProxy
-            proxy.UseDefaultCredentials = True
+            Dim proxy As IWebProxy = WebRequest.GetSystemWebProxy()
+            proxy.Credentials = CredentialCache.DefaultCredentials
             request.Proxy = proxy
 
             Dim strHeaderCredentials As String = ""
-            strHeaderCredentials = "<Credentials><email>" + email + "</email><password>" + pwd + "</password></Credentials>"
+            strHeaderCredentials = "<Credentials><email>" + System.Security.SecurityElement.Escape(email) + "</email><password>" + System.Security.SecurityElement.Escape(pwd) + "</password></Credentials>"
             request.Headers.Add("PeldavanCredentials", strHeaderCredentials)
             Try
                 response = CType(request.GetResponse, HttpWebResponse)
@@ -610,12 +608,12 @@ Public Class UserFunctions
             request.Method = "POST"
             request.ContentType = "application/json"
 
-            Dim proxy As New System.Net.WebProxy
-            proxy.UseDefaultCredentials = True
+            Dim proxy As IWebProxy = WebRequest.GetSystemWebProxy()
+            proxy.Credentials = CredentialCache.DefaultCredentials
             request.Proxy = proxy
 
             Dim strHeaderCredentials As String = ""
-            strHeaderCredentials = "<Credentials><email>" + email + "</email><password>" + pwd + "</password></Credentials>"
+            strHeaderCredentials = "<Credentials><email>" + System.Security.SecurityElement.Escape(email) + "</email><password>" + System.Security.SecurityElement.Escape(pwd) + "</password></Credentials>"
             request.Headers.Add("PeldavanCredentials", strHeaderCredentials)
             Dim ms As New MemoryStream
             Dim json = New Json.DataContractJsonSerializer(GetType(UserExtensionsRequest))

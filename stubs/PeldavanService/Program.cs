@@ -15,7 +15,6 @@ using System.IO;
 using System.Linq;
 using System.Net;
 using System.Text;
-using System.Text.RegularExpressions;
 using System.Web.Script.Serialization;
 
 namespace PeldavanService
@@ -162,11 +161,12 @@ namespace PeldavanService
         // ---------------------------------------------------------------- user service
         static Account SignIn(string header)
         {
-            header = header ?? "";
-            string email = Regex.Match(header, "<email>(.*?)</email>", RegexOptions.Singleline).Groups[1].Value;
-            Match pw = Regex.Match(header, "<password>([^<]*)</password>");
+            // The header is an XML document; one that doesn't parse signs nobody in.
+            System.Xml.Linq.XElement x = null;
+            try { x = System.Xml.Linq.XElement.Parse(header ?? ""); } catch (System.Xml.XmlException) { }
+            string email = (string)x?.Element("email") ?? "", pw = (string)x?.Element("password");
             Account a = FindAccount(email);
-            if (a == null || !pw.Success || pw.Groups[1].Value != a.Password)
+            if (a == null || pw != a.Password)
                 throw new HttpError(401, "Invalid email or password.");
             return a;
         }

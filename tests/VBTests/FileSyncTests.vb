@@ -64,6 +64,14 @@ Public Class FileSyncTests
         Assert.Null(oUser)
     End Sub
 
+    ''' <summary>Characters that are markup in the XML credentials header.</summary>
+    <Fact>
+    Public Sub CredentialsWithMarkupCharactersSignIn()
+        Dim sMarkup As String = "o&" & sEmail
+        Assert.True(UserFunctions.SignUpUser("Ann", "Lee", sMarkup, "Tom&Jerry<1>", "Dropbox", New User))
+        Assert.True(UserFunctions.GetUserCloudSettings(sMarkup, "Tom&Jerry<1>", New GetUserCloudSettingsResult))
+    End Sub
+
     <Fact>
     Public Sub OrigFailSyncLeavesNoMessageOfAnEarlierFailure()
         Dim sError As String = "Unable to connect to the remote server"

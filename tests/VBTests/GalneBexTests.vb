@@ -71,20 +71,50 @@ Public Class GalneBexTests
         End Using
     End Sub
 
+    ''' <summary>The email and password hold characters that are markup in the XML credentials header.</summary>
     <Fact>
     Public Sub SignUpCreatesTheAccountStoresItsCredentialsAndTheAccountLogsIn()
-        Dim sEmail As String = Fresh()
+        Dim sEmail As String = "o&" & Fresh()
         Dim f As Form = Open()
         ClickSignUpLink(f)
-        Submit(f, "btnSignup", "txtFirst", "Ann", "txtLast", "Lee", "TxtEmail2", sEmail, "txtPwd2", "secret12", "cmbCloud", "Dropbox")
+        Submit(f, "btnSignup", "txtFirst", "Ann", "txtLast", "Lee", "TxtEmail2", sEmail, "txtPwd2", "Tom&Jerry<1>", "cmbCloud", "Dropbox")
         Assert.Equal(DialogResult.OK, f.DialogResult)
         Assert.False(f.Visible)
         Assert.Equal(B64(sEmail), Registry.GetValue(UserKey, "E1", Nothing))
-        Assert.Equal(B64("secret12"), Registry.GetValue(UserKey, "P1", Nothing))
+        Assert.Equal(B64("Tom&Jerry<1>"), Registry.GetValue(UserKey, "P1", Nothing))
 
         f = Open()
-        Submit(f, "btnLogin", "txtEmail", sEmail, "txtPwd", "secret12")
+        Submit(f, "btnLogin", "txtEmail", sEmail, "txtPwd", "Tom&Jerry<1>")
         Assert.Equal(DialogResult.OK, f.DialogResult)
+    End Sub
+
+    ''' <summary>
+    ''' The system's proxy (http_proxy under Mono) is a forwarding proxy made here, and the ping goes
+    ''' to a host name that only that proxy reaches: it forwards the call to the service stand-in.
+    ''' </summary>
+    <Fact>
+    Public Sub PingGoesThroughTheSystemProxy()
+        Dim proxy As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        proxy.Start()
+        Task.Run(Sub()
+                     Using c As Net.Sockets.TcpClient = proxy.AcceptTcpClient(), s As Net.Sockets.NetworkStream = c.GetStream()
+                         Dim sUrl As String = New StreamReader(s).ReadLine().Split(" "c)(1)
+                         Dim sBody As String = New Net.WebClient With {.Proxy = Nothing}.DownloadString(ServiceURL & New Uri(sUrl).PathAndQuery)
+                         Dim reply() As Byte = Text.Encoding.UTF8.GetBytes("HTTP/1.1 200 OK" & vbCrLf & "Content-Length: " & Text.Encoding.UTF8.GetByteCount(sBody) & vbCrLf & "Connection: close" & vbCrLf & vbCrLf & sBody)
+                         s.Write(reply, 0, reply.Length)
+                     End Using
+                 End Sub)
+        Dim url As Reflection.FieldInfo = GetType(GalneBex.UserFunctions).Assembly.GetType("GalneBex.Common").GetField("WSItemPingURL")
+        Dim sPingURL As String = CStr(url.GetValue(Nothing))
+        Environment.SetEnvironmentVariable("http_proxy", "http://127.0.0.1:" & CType(proxy.LocalEndpoint, Net.IPEndPoint).Port)
+        url.SetValue(Nothing, "http://peldavan.invalid/ItemService.svc/ping")
+        Try
+            Assert.True(GalneBex.UserFunctions.PingWS("", ""))
+        Finally
+            url.SetValue(Nothing, sPingURL)
+            Environment.SetEnvironmentVariable("http_proxy", Nothing)
+            proxy.Stop()
+        End Try
     End Sub
 
     ''' <summary>
