@@ -172,14 +172,15 @@ namespace MiroRa
                     // before WriteLog returns.
                     Common.OpenFile();
                     Common.streamWriter.WriteLine(strComments);
-                    // If WriteLine throws, CloseFile is skipped and the stream stays open until
-                    // the next OpenFile replaces it.
-                    Common.CloseFile();
                 }
                 catch (Exception ex)
                 {
                     ProjectData.SetProjectError(ex);
                     ProjectData.ClearProjectError();
+                }
+                finally
+                {
+                    Common.CloseFile();
                 }
             }
         }

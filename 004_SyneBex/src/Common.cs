@@ -91,13 +91,16 @@ namespace SyneBex
                 {
                     OpenFile();
                     streamWriter.WriteLine(strComments);
-                    CloseFile();
                 }
                 catch (Exception exception1)
                 {
                     ProjectData.SetProjectError(exception1);
                     Exception ex = exception1;
                     ProjectData.ClearProjectError();
+                }
+                finally
+                {
+                    CloseFile();
                 }
             }
         }

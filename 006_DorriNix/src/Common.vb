@@ -55,8 +55,9 @@ Module Common
 
         Try
             If regKey Is Nothing Then
-                regKey = Registry.CurrentUser.OpenSubKey("Software\", True)
-                regKey = regKey.CreateSubKey("Peldavan")
+                Using softwareKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\", True)
+                    regKey = softwareKey.CreateSubKey("Peldavan")
+                End Using
             End If
 
             ' This writes the number 1, which GetErrorLogPath reads back as the string "1".
@@ -128,9 +129,10 @@ Module Common
             ' held open between calls.
             OpenFile()
             streamWriter.WriteLine(strComments)
-            CloseFile()
         Catch ex As Exception
 
+        Finally
+            CloseFile()
         End Try
 
     End Sub

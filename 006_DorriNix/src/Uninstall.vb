@@ -199,15 +199,12 @@ Module Uninstall
             ' Names are passed without the .exe extension, as GetProcessesByName expects. An empty
             ' array means that process is not running.
             Dim procList() As Process = Process.GetProcessesByName(sFileName)
-            ' Only the first process with a matching name is killed. Further instances with the
-            ' same name are left running.
-            If procList.Length > 0 Then
-                Dim procDone As Process
-                procDone = procList(0)
+            ' Every process with a matching name is killed.
+            For Each procDone As Process In procList
                 ' Kill throws if the process has already exited or cannot be stopped. The error is
                 ' logged inside this call, so Main still goes on to the next name.
                 procDone.Kill()
-            End If
+            Next
         Catch ex As Exception
             WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
         End Try

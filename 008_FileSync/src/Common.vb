@@ -69,8 +69,9 @@ Public Module Common
         Dim key As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Peldavan\", True)
         Try
             If key Is Nothing Then
-                key = Registry.CurrentUser.OpenSubKey("Software\", True)
-                key = key.CreateSubKey("Peldavan")
+                Using softwareKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\", True)
+                    key = softwareKey.CreateSubKey("Peldavan")
+                End Using
             End If
             My.Computer.Registry.SetValue(pubRegKey, "Debug", 1)
         Catch ex As Exception
@@ -145,8 +146,9 @@ Public Module Common
         Try
             OpenFile()
             streamWriter.WriteLine(strComments)
-            CloseFile()
         Catch ex As Exception
+        Finally
+            CloseFile()
         End Try
     End Sub
 
