@@ -156,8 +156,11 @@ Public Class ctlFileWeb
                 If CheckCloudServiceRunning(sError) = False AndAlso TmrCheckCloudServiceRunning.Enabled = False Then
                     TmrCheckCloudServiceRunning.Interval = 60000
                     TmrCheckCloudServiceRunning.Start()
-                    Application.DoEvents()
-                    Application.Run()
+                    ' Waits, pumping messages, until the timer finds the cloud client and stops.
+                    Do While TmrCheckCloudServiceRunning.Enabled
+                        Application.DoEvents()
+                        Threading.Thread.Sleep(100)
+                    Loop
                 End If
             Catch ex As Exception
                 Common.WriteLog("Error-InitializeForm222: " & System.DateTime.Today.ToString & " " & ex.Message)
@@ -763,10 +766,11 @@ Public Class ctlFileWeb
         regKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Peldavan\", True)
         Try
             If regKey Is Nothing Then
-                regKey = Registry.CurrentUser.OpenSubKey("Software\", True)
-                regKey = regKey.CreateSubKey("Peldavan")
+                Using softwareKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\", True)
+                    regKey = softwareKey.CreateSubKey("Peldavan")
+                End Using
             End If
-            regKey.CreateSubKey(sProfile)
+            regKey.CreateSubKey(sProfile).Close()
             Try
                 If email.Length > 0 Then
                     My.Computer.Registry.SetValue(Common.pubRegKey & sProfile, "E1", Common.EncodePwd(email))
@@ -902,7 +906,6 @@ Public Class ctlFileWeb
                                     Process.Start(targetFile)
                                     Exit Sub
                                 End If
-                                iCounter = CType(iCounter + 1, Short)
                             Loop Until iCounter > 60
 
 
@@ -950,7 +953,7 @@ Public Class ctlFileWeb
             regKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Peldavan\" & GetProfile() & "\", True)
 
             If regKey IsNot Nothing Then
-                regKey.DeleteValue("E1")
+                regKey.DeleteValue("E1", False)
             End If
             regKey.Close()
         Catch ex As Exception
@@ -960,7 +963,7 @@ Public Class ctlFileWeb
             regKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Peldavan\" & GetProfile() & "\", True)
 
             If regKey IsNot Nothing Then
-                regKey.DeleteValue("P1")
+                regKey.DeleteValue("P1", False)
             End If
             regKey.Close()
         Catch ex As Exception
@@ -970,7 +973,7 @@ Public Class ctlFileWeb
             regKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Peldavan\" & GetProfile() & "\", True)
 
             If regKey IsNot Nothing Then
-                regKey.DeleteValue("PV")
+                regKey.DeleteValue("PV", False)
             End If
             regKey.Close()
         Catch ex As Exception
@@ -980,7 +983,7 @@ Public Class ctlFileWeb
             regKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Peldavan\" & GetProfile() & "\", True)
 
             If regKey IsNot Nothing Then
-                regKey.DeleteValue("PVPATH")
+                regKey.DeleteValue("PVPATH", False)
             End If
             regKey.Close()
         Catch ex As Exception

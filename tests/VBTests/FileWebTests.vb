@@ -132,9 +132,8 @@ Public Class FileWebTests
     End Function
 
     ''' <summary>
-    ''' Without a running cloud client InitializeForm calls Application.Run, which Windows refuses
-    ''' inside a running message loop and Mono runs for good; this ends such a loop, so that a test
-    ''' fails instead of waiting.
+    ''' Ends, after 30 s, a message loop begun inside run (Application.Run) that nothing else ends,
+    ''' so that a test fails instead of waiting for good.
     ''' </summary>
     Private Shared Function Guarded(Of T)(ByVal run As Func(Of T)) As T
         Using guard As New Timer With {.Interval = 30000}
@@ -265,6 +264,32 @@ Public Class FileWebTests
         Assert.Equal(sEmail, CType(oUser, FileSync.User).email)
         Assert.Equal(B64("Dropbox"), Registry.GetValue(UserKey, "PV", Nothing))
         Assert.Equal(B64(sSync & "\(Recent Items)"), Registry.GetValue(UserKey, "PVPATH", Nothing))
+    End Sub
+
+    ''' <summary>
+    ''' With the client not running, InitializeForm waits, pumping messages, for its timer to find it;
+    ''' here the client starts during the wait and the timer's next check comes soon.
+    ''' </summary>
+    <Fact>
+    Public Sub InitializeFormWaitsForTheCloudClientAndHandsBackTheUserOnceItRuns()
+        SetUpDropbox()
+        oCloud.Kill()
+        oCloud.WaitForExit()
+        oCloud = Nothing
+        Dim ctlWeb As New FileCTLWeb.ctlFileWeb
+        Dim t As New Timer With {.Interval = 500}
+        colTimers.Add(t)
+        AddHandler t.Tick, Sub()
+                               t.Stop()
+                               oCloud = StartNamedProcess("DropBox")
+                               CType(GetType(FileCTLWeb.ctlFileWeb).GetProperty("TmrCheckCloudServiceRunning", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(ctlWeb), Timer).Interval = 500
+                           End Sub
+        t.Start()
+        Dim oUser As Object = Nothing
+        Dim sw As Stopwatch = Stopwatch.StartNew()
+        Assert.True(Guarded(Function() ctlWeb.InitializeForm(0, oUser, "")))
+        Assert.InRange(sw.ElapsedMilliseconds, 0, 20000)
+        Assert.Equal(sEmail, CType(oUser, FileSync.User).email)
     End Sub
 
     ''' <summary>
