@@ -84,8 +84,9 @@ Module Common
         Dim key As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Peldavan\", True)
         Try
             If key Is Nothing Then
-                key = Registry.CurrentUser.OpenSubKey("Software\", True)
-                key = key.CreateSubKey(constPeldavan)
+                Using softwareKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\", True)
+                    key = softwareKey.CreateSubKey(constPeldavan)
+                End Using
             End If
             ' This takes effect only on the next GetErrorLogPath call; gblIsDebugOn is not changed
             ' here.
@@ -137,8 +138,9 @@ Module Common
         Try
             OpenFile()
             streamWriter.WriteLine(strComments)
-            CloseFile()
         Catch ex As Exception
+        Finally
+            CloseFile()
         End Try
     End Sub
     Public Sub CloseFile()

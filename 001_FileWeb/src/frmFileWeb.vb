@@ -231,6 +231,7 @@ Public Class frmFileWeb
             CtlFileWeb1.Name = "CtlFileWeb1"
             CtlFileWeb1.Size = New System.Drawing.Size(944, 692)
             CtlFileWeb1.TabIndex = 2
+            Me.Controls.Add(CtlFileWeb1)
 
             'add web browser
             Form1_Load(Nothing, Nothing)
@@ -629,10 +630,11 @@ Public Class frmFileWeb
 
             Try
                 If saveKey Is Nothing Then
-                    saveKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\", True)
-                    saveKey = saveKey.CreateSubKey("Peldavan")
+                    Using softwareKey As RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\", True)
+                        saveKey = softwareKey.CreateSubKey("Peldavan")
+                    End Using
                 End If
-                saveKey.CreateSubKey(uName)
+                saveKey.CreateSubKey(uName).Close()
 
                 Dim sSize As String = ""
                 ' Written in the same comma-separated form the two readers split on.

@@ -194,6 +194,7 @@ Public Class frmFilter
     End Function
 
     Private Sub btnOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOK.Click
+        Dim bSaved As Boolean = False
         Try
             'First let's save the user extensions
             Dim oColl As New Microsoft.VisualBasic.Collection
@@ -264,9 +265,8 @@ Public Class frmFilter
                 End If
             End If
 
-            ' The result is not checked. If the call throws, the catch logs it and the
-            ' notification setting is still saved and the dialog still closes.
-            UserFunctions.AddUserExtensions(gblUser.email, gblUser.password, oReq)
+            ' If the call throws, the catch logs it and bSaved stays False.
+            bSaved = UserFunctions.AddUserExtensions(gblUser.email, gblUser.password, oReq)
 
         Catch ex As Exception
             Common.WriteLog("Error: " & Date.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length() - 8, 8))
@@ -284,6 +284,11 @@ Public Class frmFilter
             Common.WriteLog("Error: " & Date.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length() - 8, 8))
         End Try
 
+        ' A failed extension save keeps the dialog open with the user's choices.
+        If bSaved = False Then
+            MsgBox("Your filter settings could not be saved. Please try again.", MsgBoxStyle.Information, "Peldavan")
+            Exit Sub
+        End If
         Me.Close()
     End Sub
 
@@ -297,13 +302,14 @@ Public Class frmFilter
             'Try to set registry
             Try
                 If RegkeyApp Is Nothing Then
-                    RegkeyApp = Registry.CurrentUser.OpenSubKey("Software\", True)
-                    ' CreateSubKey opens the key if it already exists, so this also covers a key
-                    ' that was only missing from the first lookup.
-                    RegkeyApp = RegkeyApp.CreateSubKey("Peldavan")
+                    Using softwareKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\", True)
+                        ' CreateSubKey opens the key if it already exists, so this also covers a key
+                        ' that was only missing from the first lookup.
+                        RegkeyApp = softwareKey.CreateSubKey("Peldavan")
+                    End Using
                 End If
                 'Create user registry
-                RegkeyApp.CreateSubKey(strUser)
+                RegkeyApp.CreateSubKey(strUser).Close()
                 'Write the registry
                 My.Computer.Registry.SetValue(Common.pubRegKey & strUser, "Alert", bAlertValue)
             Catch ex As Exception
@@ -331,8 +337,9 @@ Public Class frmFilter
                 sortColumn = e.Column
                 ' Set the sort order to ascending by default.
                 LVCustom.Sorting = Windows.Forms.SortOrder.Ascending
-            Else
-                ' Determine what the last sort order was and change it.
+            ElseIf sender IsNot Nothing Then
+                ' A click on the sorted column: determine what the last sort order was and change
+                ' it. A call from this form's code (no sender) sorts again in the same order.
                 If LVCustom.Sorting = Windows.Forms.SortOrder.Ascending Then
                     LVCustom.Sorting = Windows.Forms.SortOrder.Descending
                 Else

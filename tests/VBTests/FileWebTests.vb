@@ -94,7 +94,7 @@ Public Class FileWebTests
         Assert.True(added())
     End Sub
 
-    ''' <summary>The custom types listed, in alphabetical order (the list's own order flips as it is used).</summary>
+    ''' <summary>The custom types listed, in alphabetical order (the list's own order follows its header clicks).</summary>
     Private Shared Function Listed(ByVal f As Form) As String()
         Return CType(Ctl(f, "LVCustom"), ListView).Items.Cast(Of ListViewItem).Select(Function(i) i.Text).OrderBy(Function(x) x).ToArray()
     End Function
