@@ -371,11 +371,12 @@ Public Class frmFileWeb
 
             Try
                 If saveKey Is Nothing Then
-                    saveKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\", True)
-                    saveKey = saveKey.CreateSubKey("Peldavan")
+                    Using softwareKey As RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\", True)
+                        saveKey = softwareKey.CreateSubKey("Peldavan")
+                    End Using
                 End If
 
-                saveKey.CreateSubKey(uName)
+                saveKey.CreateSubKey(uName).Close()
 
                 'Set the value of the opened registry key.
                 My.Computer.Registry.SetValue(pubRegKey & uName, "Bubble", "")
@@ -669,8 +670,9 @@ Public Class frmFileWeb
 
         Try
             If saveKey Is Nothing Then
-                saveKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\", True)
-                saveKey = saveKey.CreateSubKey("Peldavan")
+                Using softwareKey As RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\", True)
+                    saveKey = softwareKey.CreateSubKey("Peldavan")
+                End Using
             End If
 
             'Set the value of the opened registry key.

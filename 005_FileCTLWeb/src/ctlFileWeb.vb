@@ -1012,10 +1012,11 @@ Public Class ctlFileWeb
         regKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Peldavan\", True)
         Try
             If regKey Is Nothing Then
-                regKey = Registry.CurrentUser.OpenSubKey("Software\", True)
-                regKey = regKey.CreateSubKey("Peldavan")
+                Using softwareKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\", True)
+                    regKey = softwareKey.CreateSubKey("Peldavan")
+                End Using
             End If
-            regKey.CreateSubKey(sProfile)
+            regKey.CreateSubKey(sProfile).Close()
 
             My.Computer.Registry.SetValue(Common.pubRegKey & sProfile, "PV", Common.EncodePwd(sCloud))
             My.Computer.Registry.SetValue(Common.pubRegKey & sProfile, "PVPATH", Common.EncodePwd(sPath))
