@@ -212,46 +212,49 @@ Partial Module Initialize
             ' Both sides are upper-cased, so the match ignores case.
             path = path.ToUpper()
             Select Case path
-                ' These cases are the enum member names, upper-cased, such as "SYSTEM" or
-                ' "PROGRAMFILESX86". They are not the folder paths, so only a path equal to one of
-                ' those names is rejected.
-                Case Environment.SpecialFolder.System.ToString.ToUpper
+                ' A Box Edit file's folder comes in as "" (see ProcessEvent), and GetFolderPath gives
+                ' "" for a folder the system does not have, so "" is an ordinary folder.
+                Case ""
+                    Return True
+                ' These cases are the system folders' paths, upper-cased, such as
+                ' "C:\WINDOWS\SYSTEM32". Only the folder itself is rejected, not those below it.
+                Case Environment.GetFolderPath(Environment.SpecialFolder.System).ToUpper
                     Return False
-                Case Environment.SpecialFolder.SystemX86.ToString.ToUpper
+                Case Environment.GetFolderPath(Environment.SpecialFolder.SystemX86).ToUpper
                     Return False
-                Case Environment.SpecialFolder.Windows.ToString.ToUpper
+                Case Environment.GetFolderPath(Environment.SpecialFolder.Windows).ToUpper
                     Return False
-                Case Environment.SpecialFolder.ProgramFiles.ToString.ToUpper
+                Case Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles).ToUpper
                     Return False
-                Case Environment.SpecialFolder.ProgramFilesX86.ToString.ToUpper
+                Case Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86).ToUpper
                     Return False
-                Case Environment.SpecialFolder.CommonProgramFiles.ToString.ToUpper
+                Case Environment.GetFolderPath(Environment.SpecialFolder.CommonProgramFiles).ToUpper
                     Return False
-                Case Environment.SpecialFolder.CommonProgramFilesX86.ToString.ToUpper
+                Case Environment.GetFolderPath(Environment.SpecialFolder.CommonProgramFilesX86).ToUpper
                     Return False
-                Case Environment.SpecialFolder.CommonPrograms.ToString.ToUpper
+                Case Environment.GetFolderPath(Environment.SpecialFolder.CommonPrograms).ToUpper
                     Return False
-                Case Environment.SpecialFolder.Cookies.ToString.ToUpper
+                Case Environment.GetFolderPath(Environment.SpecialFolder.Cookies).ToUpper
                     Return False
-                Case Environment.SpecialFolder.Favorites.ToString.ToUpper
+                Case Environment.GetFolderPath(Environment.SpecialFolder.Favorites).ToUpper
                     Return False
-                Case Environment.SpecialFolder.Fonts.ToString.ToUpper
+                Case Environment.GetFolderPath(Environment.SpecialFolder.Fonts).ToUpper
                     Return False
-                Case Environment.SpecialFolder.History.ToString.ToUpper
+                Case Environment.GetFolderPath(Environment.SpecialFolder.History).ToUpper
                     Return False
-                Case Environment.SpecialFolder.InternetCache.ToString.ToUpper
+                Case Environment.GetFolderPath(Environment.SpecialFolder.InternetCache).ToUpper
                     Return False
-                Case Environment.SpecialFolder.UserProfile.ToString.ToUpper
+                Case Environment.GetFolderPath(Environment.SpecialFolder.UserProfile).ToUpper
                     Return False
-                Case Environment.SpecialFolder.Templates.ToString.ToUpper
+                Case Environment.GetFolderPath(Environment.SpecialFolder.Templates).ToUpper
                     Return False
-                Case Environment.SpecialFolder.Startup.ToString.ToUpper
+                Case Environment.GetFolderPath(Environment.SpecialFolder.Startup).ToUpper
                     Return False
-                Case Environment.SpecialFolder.StartMenu.ToString.ToUpper
+                Case Environment.GetFolderPath(Environment.SpecialFolder.StartMenu).ToUpper
                     Return False
-                Case Environment.SpecialFolder.SendTo.ToString.ToUpper
+                Case Environment.GetFolderPath(Environment.SpecialFolder.SendTo).ToUpper
                     Return False
-                Case Environment.SpecialFolder.Programs.ToString.ToUpper
+                Case Environment.GetFolderPath(Environment.SpecialFolder.Programs).ToUpper
                     Return False
                 Case Else
                     Return True

@@ -19,7 +19,7 @@ Partial Module Initialize
         Dim currItem As New FileSync.Item()
 
         ' Both watchers stay down while this method tags, copies and renames files. They are
-        ' recreated in the Finally block of the Try that starts below.
+        ' recreated in the Finally block of the Try that begins with the existence check below.
         DestroyCloudWatcher()
         DestroyRecentWatcher()
         currItem.History = iHistoryItem
@@ -40,11 +40,11 @@ Partial Module Initialize
             WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
         End Try
 
-        If Not File.Exists(LocalFile) Then
-            Return False
-        End If
-
         Try
+            If Not File.Exists(LocalFile) Then
+                Return False
+            End If
+
             If LocalFile.Length > 0 Then
                 Dim sFileTypeFound As String = ""
 
@@ -622,7 +622,9 @@ Partial Module Initialize
                                 ' UpdateFailedSyncBitInDB.
                                 If IO.Directory.Exists(TestItem.item_path) Or TestItem.item_path Is Nothing Then
                                     If sOrigFilePath.Length > 0 Then
-                                        If File.Exists(sOrigFilePath) AndAlso File.Exists(LocalFile) Then
+                                        ' A missing original leaves the opened file the only copy, and nothing
+                                        ' is copied.
+                                        If Not File.Exists(sOrigFilePath) AndAlso File.Exists(LocalFile) Then
                                             sOrigFilePath = LocalFile
                                         End If
                                         If FileSync.ProcessItems.IsNewItemDateNewer(LocalFile, sOrigFilePath) Then

@@ -153,7 +153,12 @@ Partial Module Initialize
                         CheckServiceAvail.Start()
                         Application.DoEvents()
                         Application.Run()
-
+                        ' The wait loop ends when a retry's sign-in dialog ends it with
+                        ' Application.Exit. That retry's Main has already started the engine, so
+                        ' only the second loop runs here, as at the end of Main.
+                        Application.DoEvents()
+                        Application.Run()
+                        Exit Sub
                     Else
                         Exit Sub
                     End If

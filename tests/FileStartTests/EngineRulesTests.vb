@@ -45,6 +45,8 @@ Public Class EngineRulesTests
     Public Sub Dispose() Implements IDisposable.Dispose
         Initialize.DestroyCloudWatcher()
         Initialize.DestroyRecentWatcher()
+        ' A file left watched would be synced into the next test's folder by its idle pass.
+        Initialize.colWatcher.Clear()
         RemoveInstalledPrograms()
     End Sub
 
@@ -78,11 +80,31 @@ Public Class EngineRulesTests
     End Sub
 
     <Fact>
-    Public Sub SystemFolderNamesAreRefused()
+    Public Sub SystemFoldersAreRefused()
         Dim check As MethodInfo = GetType(Initialize).GetMethod("CheckSystemFolder", BindingFlags.NonPublic Or BindingFlags.Static)
-        Assert.False(check.Invoke(Nothing, {"Windows"}))
+        Assert.False(check.Invoke(Nothing, {Environment.GetFolderPath(Environment.SpecialFolder.UserProfile)}))
+        ' A Box Edit file's folder comes in as "".
+        Assert.True(check.Invoke(Nothing, {""}))
         Assert.False(check.Invoke(Nothing, {Nothing}))
         Assert.True(check.Invoke(Nothing, {sRoot}))
+    End Sub
+
+    <Fact>
+    Public Sub EventForAMissingFileLeavesTheWatchersUp()
+        Directory.CreateDirectory(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Microsoft", "Windows", "Recent"))
+        Assert.False(Initialize.ProcessEvent(New FileSystemEventArgs(WatcherChangeTypes.Created, sRoot, "gone.docx"), False, "", 0, True))
+        For Each sWatcher As String In {"watcherRecent", "watcherCloud"}
+            Assert.NotNull(GetType(Initialize).GetProperty(sWatcher, BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub NewerCopyOpenedFromRecentItemsUpdatesItsOriginal()
+        Assert.True(Process("notes.docx", "old words", 2))
+        Thread.Sleep(1100)
+        File.WriteAllText(Path.Combine(sActive, "notes.docx"), "new words")
+        Assert.True(Initialize.ProcessEvent(New FileSystemEventArgs(WatcherChangeTypes.Created, sActive, "notes.docx"), False, "", 0, True))
+        Assert.Equal("new words", File.ReadAllText(Path.Combine(sRoot, "notes.docx")))
     End Sub
 
     <Fact>
