@@ -17,7 +17,7 @@ Partial Module Initialize
 
     ''' <summary>
     ''' Runs three passes in order: related-item folders, then active items, then history records.
-    ''' If there are no active items, the early Return skips the history pass as well.
+    ''' If there are no active items, Exit Try skips the rest of the active items pass.
     ''' </summary>
     Public Sub ProcessOrphanedDB()
 
@@ -36,7 +36,7 @@ Partial Module Initialize
         ' the history pass.
         GetAllActiveItems(res, True)
 
-        If res.GetAllActiveItemsResult.Count < 1 Then Return
+        If res.GetAllActiveItemsResult.Count < 1 Then Exit Try
 
         'Check if Maximum File upload size is exceeded
         FileSync.ProcessItems.IsMaxFileUploadExceeded(lstAIFiles, gblCloudActiveItemsFolder, gblUser.max_numrecentitems, False)

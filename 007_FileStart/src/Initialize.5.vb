@@ -26,11 +26,12 @@ Partial Module Initialize
                 ' Creates the base key under HKCU Software when it is missing, so the per-user
                 ' subkey can be added below it.
                 If subkey Is Nothing Then
-                    subkey = Registry.CurrentUser.OpenSubKey("Software\", True)
-                    subkey = subkey.CreateSubKey("Peldavan")
+                    Using softwareKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\", True)
+                        subkey = softwareKey.CreateSubKey("Peldavan")
+                    End Using
                 End If
 
-                subkey.CreateSubKey(strUserName)
+                subkey.CreateSubKey(strUserName).Close()
 
                 My.Computer.Registry.SetValue(pubRegKey & strUserName, "Bubble", sValue)
             Catch ex As Exception

@@ -18,11 +18,14 @@ Partial Module Initialize
         Try
             Dim bRet As Boolean
             ' The item's name is blanked only for the duration of the lookup and put back
-            ' afterwards, so on a normal return the caller sees its item unchanged.
+            ' afterwards, even when the lookup throws, so the caller sees its item unchanged.
             Dim sItemName As String = oitem.item_name
             oitem.item_name = ""
-            bRet = FileSync.ItemFunctions.GetAllItemsByName(gblUser.email, gblUser.password, oitem, coll)
-            oitem.item_name = sItemName
+            Try
+                bRet = FileSync.ItemFunctions.GetAllItemsByName(gblUser.email, gblUser.password, oitem, coll)
+            Finally
+                oitem.item_name = sItemName
+            End Try
             Return bRet
         Catch ex As Exception
             ' Only the last 8 characters of the stack trace are logged.

@@ -331,8 +331,9 @@ Partial Module Initialize
             ' Create the key under HKCU\Software when it is missing. The value itself is written
             ' through pubRegKey.
             If regMozilla Is Nothing Then
-                regMozilla = Registry.CurrentUser.OpenSubKey("Software\", True)
-                regMozilla = regMozilla.CreateSubKey("Peldavan")
+                Using softwareKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\", True)
+                    regMozilla = softwareKey.CreateSubKey("Peldavan")
+                End Using
             End If
             My.Computer.Registry.SetValue(pubRegKey, "FileStart.exe", sBuild)
 
