@@ -29,10 +29,10 @@ namespace SyneBex
         {
             try
             {
-                string key = "";
-                key = Conversions.ToString(My.MyProject.Computer.Registry.GetValue(pubRegKey, "Debug", null));
+                string regvalue = "";
+                regvalue = Conversions.ToString(My.MyProject.Computer.Registry.GetValue(pubRegKey, "Debug", null));
                 // The comparison is case-sensitive, so only the exact string "1" turns logging on.
-                if (Operators.CompareString(key, "1", false) == 0)
+                if (Operators.CompareString(regvalue, "1", false) == 0)
                 {
                     string folderPath = Environment.GetFolderPath(Environment.SpecialFolder.Personal);
                     // The folder is not created here. If it does not exist, opening the log throws
@@ -41,10 +41,9 @@ namespace SyneBex
                     gblIsDebugOn = true;
                 }
             }
-            catch (Exception exception1)
+            catch (Exception ex)
             {
-                ProjectData.SetProjectError(exception1);
-                Exception ex = exception1;
+                ProjectData.SetProjectError(ex);
                 ProjectData.ClearProjectError();
             }
         }
@@ -69,10 +68,9 @@ namespace SyneBex
                     }
                     streamWriter = new StreamWriter(fileStream);
                 }
-                catch (Exception exception1)
+                catch (Exception ex)
                 {
-                    ProjectData.SetProjectError(exception1);
-                    Exception ex = exception1;
+                    ProjectData.SetProjectError(ex);
                     ProjectData.ClearProjectError();
                 }
             }
@@ -92,10 +90,9 @@ namespace SyneBex
                     OpenFile();
                     streamWriter.WriteLine(strComments);
                 }
-                catch (Exception exception1)
+                catch (Exception ex)
                 {
-                    ProjectData.SetProjectError(exception1);
-                    Exception ex = exception1;
+                    ProjectData.SetProjectError(ex);
                     ProjectData.ClearProjectError();
                 }
                 finally
@@ -118,10 +115,9 @@ namespace SyneBex
                     streamWriter.Close();
                     fileStream.Close();
                 }
-                catch (Exception exception1)
+                catch (Exception ex)
                 {
-                    ProjectData.SetProjectError(exception1);
-                    Exception ex = exception1;
+                    ProjectData.SetProjectError(ex);
                     ProjectData.ClearProjectError();
                 }
             }

@@ -18,12 +18,12 @@ namespace SyneBex
         {
             try
             {
-                bool flag = false;
+                bool isFileStartRunning = false;
                 if (Process.GetProcessesByName("FileStart").Length > 0)
                 {
-                    flag = true;
+                    isFileStartRunning = true;
                 }
-                if (!flag)
+                if (!isFileStartRunning)
                 {
                     string path = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData);
                     path = Conversions.ToString(Operators.ConcatenateObject(path + @"\Peldavan\Peldavan\", Common.gblFileStartPath));
@@ -33,10 +33,9 @@ namespace SyneBex
                     }
                 }
             }
-            catch (Exception exception1)
+            catch (Exception ex)
             {
-                ProjectData.SetProjectError(exception1);
-                Exception ex = exception1;
+                ProjectData.SetProjectError(ex);
                 // Only the last 8 characters of the stack trace are logged. A trace shorter than 8
                 // characters throws here, outside the try.
                 Common.WriteLog("Error: " + DateTime.Now.ToString() + " " + ex.Message + " -" + ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8));
@@ -52,8 +51,7 @@ namespace SyneBex
         public static void Main()
         {
             Common.GetErrorLogPath();
-            string processname = "FileStart";
-            ShutdownProcess(processname);
+            ShutdownProcess("FileStart");
             LaunchFileStart();
             Common.WriteLog("Reset FileStart: " + DateTime.Now.ToString());
         }
@@ -68,8 +66,8 @@ namespace SyneBex
                     if (processesByName.Length > 0)
                     {
                         // GetUpperBound(0) is Length - 1, so the loop visits every process found.
-                        int num2 = processesByName.GetUpperBound(0);
-                        for (int i = 0; i <= num2; i++)
+                        int lastIndex = processesByName.GetUpperBound(0);
+                        for (int i = 0; i <= lastIndex; i++)
                         {
                             if (Operators.CompareString(processesByName[i].ProcessName, processname, false) == 0)
                             {
@@ -81,10 +79,9 @@ namespace SyneBex
                         Thread.Sleep(1000);
                     }
                 }
-                catch (Exception exception1)
+                catch (Exception ex)
                 {
-                    ProjectData.SetProjectError(exception1);
-                    Exception ex = exception1;
+                    ProjectData.SetProjectError(ex);
                     Common.WriteLog("Error: " + DateTime.Now.ToString() + " " + ex.Message + " -" + ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8));
                     ProjectData.ClearProjectError();
                 }
