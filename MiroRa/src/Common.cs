@@ -63,7 +63,7 @@ namespace MiroRa
             {
                 // This buffer is replaced by GetBytes on the next line; a null sData throws here
                 // and the method returns "".
-                byte[] array = new byte[checked(sData.Length - 1 + 1)];
+                byte[] array = new byte[sData.Length];
                 array = Encoding.UTF8.GetBytes(sData);
                 string encodedstr = Convert.ToBase64String(array);
                 array = null;
@@ -95,10 +95,9 @@ namespace MiroRa
                 int charCount = utf8Decode.GetCharCount(todecode_byte, 0, todecode_byte.Length);
                 // The array is sized to exactly charCount; for an empty input this is a
                 // zero-length array and the result is "".
-                char[] decoded_char = new char[checked(charCount - 1 + 1)];
+                char[] decoded_char = new char[charCount];
                 utf8Decode.GetChars(todecode_byte, 0, todecode_byte.Length, decoded_char, 0);
-                string result2 = new string(decoded_char);
-                result = result2;
+                result = new string(decoded_char);
                 return result;
             }
             catch (Exception ex)
