@@ -16,12 +16,12 @@ Module Common
     Public Sub GetErrorLogPath()
         Try
 
-            Dim sDebugPath As String = ""
-            sDebugPath = My.Computer.Registry.GetValue(pubRegKey, "Debug", Nothing)
+            Dim sDebugValue As String = ""
+            sDebugValue = My.Computer.Registry.GetValue(pubRegKey, "Debug", Nothing)
 
             ' Only the string "1" turns logging on. A missing value or any other value leaves
             ' gblIsDebugOn False, and then OpenFile, WriteLog and CloseFile all return at once.
-            If sDebugPath = "1" Then
+            If sDebugValue = "1" Then
                 Dim sUserFolder As String
                 sUserFolder = Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments)
 

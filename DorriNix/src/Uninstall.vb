@@ -44,11 +44,9 @@ Module Uninstall
 
     Private Function GetProfile() As String
         Try
-            Dim sValue As String = ""
             ' If the user name cannot be read, the function returns "". ClearRegistryKeys then
             ' opens SOFTWARE\Peldavan\\.
-            sValue = Environment.UserName
-            Return sValue
+            Return Environment.UserName
         Catch ex As Exception
             WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
         End Try
@@ -64,12 +62,12 @@ Module Uninstall
         Dim sValue As String = ""
 
         Try
-            Dim sAppName As String = ""
+            Dim sPath As String = ""
 
-            sAppName = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)
-            sAppName = sAppName & "\Peldavan\Peldavan\DorriNix.exe"
+            sPath = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)
+            sPath = sPath & "\Peldavan\Peldavan\DorriNix.exe"
 
-            Dim fvi As FileVersionInfo = FileVersionInfo.GetVersionInfo(sAppName)
+            Dim fvi As FileVersionInfo = FileVersionInfo.GetVersionInfo(sPath)
             sValue = fvi.ProductVersion
         Catch ex As Exception
             WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
@@ -194,11 +192,11 @@ Module Uninstall
     End Sub
 
     
-    Private Sub ShutdownProcess(ByVal sFileName As String)
+    Private Sub ShutdownProcess(ByVal sProcessName As String)
         Try
             ' Names are passed without the .exe extension, as GetProcessesByName expects. An empty
             ' array means that process is not running.
-            Dim procList() As Process = Process.GetProcessesByName(sFileName)
+            Dim procList() As Process = Process.GetProcessesByName(sProcessName)
             ' Every process with a matching name is killed.
             For Each procDone As Process In procList
                 ' Kill throws if the process has already exited or cannot be stopped. The error is
