@@ -28,8 +28,7 @@ Public Class ctlFileWeb
     Public Sub RefreshRecentItemsPane()
         Try
 
-            Dim current As System.DateTime = Now
-            Dim difference As Long = DateDiff(DateInterval.Second, dtCalledTime, current)
+            Dim difference As Long = DateDiff(DateInterval.Second, dtCalledTime, Now)
             If (PingWebService() = True AndAlso difference > 5) Then
                 If WebBrowser1.Document IsNot Nothing Then
 
@@ -47,9 +46,7 @@ Public Class ctlFileWeb
 
     Private Function PingWebService() As Boolean
         Try
-            Dim bresult As Boolean = FileSync.ItemFunctions.PingWS(Common.gblUser.email, Common.gblUser.password)
-
-            Return bresult
+            Return FileSync.ItemFunctions.PingWS(Common.gblUser.email, Common.gblUser.password)
 
         Catch ex As Exception
             Common.WriteLog("Error: " & System.DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
@@ -283,8 +280,7 @@ Public Class ctlFileWeb
                     serData = "email=" & sEmail & "&password=" & sPassword & "&shell=true&deviceid=null"
             End Select
 
-            Dim enc As Encoding = Encoding.UTF8
-            Dim myBytes As Byte() = enc.GetBytes(serData)
+            Dim myBytes As Byte() = Encoding.UTF8.GetBytes(serData)
             WebBrowser1.Navigate(LoginPageUri, "_self", myBytes, "Content-Type: application/x-www-form-urlencoded")
 
         Catch ex As Exception
@@ -536,9 +532,7 @@ Public Class ctlFileWeb
                 Dim user As String = ""
                 user = Environment.UserName
                 Try
-                    Dim gDevice As Guid
-                    gDevice = Guid.NewGuid()
-                    DID = gDevice.ToString()
+                    DID = Guid.NewGuid().ToString()
                     My.Computer.Registry.SetValue(Common.pubRegKey & user, "DID", Common.EncodePwd(DID))
                 Catch ex As Exception
                     Common.WriteLog("Error: " & System.DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
@@ -553,9 +547,7 @@ Public Class ctlFileWeb
 
     Private Function GetUser(ByVal email As String, ByVal pwd As String, ByRef sError As String) As Boolean
         Try
-            Dim bSuccess As Boolean = False
-            bSuccess = FileSync.UserFunctions.InitializeUser(email, pwd, Common.gblUser, sError)
-            Return bSuccess
+            Return FileSync.UserFunctions.InitializeUser(email, pwd, Common.gblUser, sError)
         Catch ex As Exception
             Common.WriteLog("Error: " & System.DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
             Return False
@@ -597,15 +589,13 @@ Public Class ctlFileWeb
     Private Function GetDropBoxPath() As String
         Try
 
-            Dim strJsonDBPath As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Dropbox\host.db")
+            Dim strHostDBPath As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Dropbox\host.db")
 
 
-            Dim allLines As String() = File.ReadAllLines(strJsonDBPath)
+            Dim allLines As String() = File.ReadAllLines(strHostDBPath)
 
             Dim bytPath As Byte() = System.Convert.FromBase64String(allLines(1))
-            Dim dbpath As String = System.Text.Encoding.ASCII.GetString(bytPath)
-
-            Return dbpath
+            Return System.Text.Encoding.ASCII.GetString(bytPath)
 
         Catch ex As Exception
             Common.WriteLog("Error: " & System.DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
@@ -657,9 +647,7 @@ Public Class ctlFileWeb
                 dbPath = data2.Substring(0, data2.IndexOf(Char.ConvertFromUtf32(30)))
             End If
             If Not Directory.Exists(dbPath) Then
-                Dim n As Integer = 0
-                n = data2.IndexOf("Google Drive", 0)
-                dbPath = data2.Substring(0, n + 12)
+                dbPath = data2.Substring(0, data2.IndexOf("Google Drive", 0) + 12)
             End If
 
             Try
@@ -776,15 +764,15 @@ Public Class ctlFileWeb
                     My.Computer.Registry.SetValue(Common.pubRegKey & sProfile, "E1", Common.EncodePwd(email))
 
                 End If
-            Catch ex4 As Exception
-                Common.WriteLog("Error: " & System.DateTime.Now.ToString & " " & ex4.Message & " -" & ex4.StackTrace.Substring(ex4.StackTrace.Length - 8, 8))
+            Catch ex As Exception
+                Common.WriteLog("Error: " & System.DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
             End Try
             Try
                 If password.Length > 0 Then
                     My.Computer.Registry.SetValue(Common.pubRegKey & sProfile, "P1", Common.EncodePwd(password))
                 End If
-            Catch ex4 As Exception
-                Common.WriteLog("Error: " & System.DateTime.Now.ToString & " " & ex4.Message & " -" & ex4.StackTrace.Substring(ex4.StackTrace.Length - 8, 8))
+            Catch ex As Exception
+                Common.WriteLog("Error: " & System.DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
             End Try
         Catch ex As Exception
             Common.WriteLog("Error: " & System.DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
@@ -793,9 +781,7 @@ Public Class ctlFileWeb
     End Sub
     Private Function GetItem(ByRef oitem As FileSync.Item) As Boolean
         Try
-            Dim bresult As Boolean
-            bresult = FileSync.ItemFunctions.GetItem(Common.gblUser.email, Common.gblUser.password, oitem)
-            Return bresult
+            Return FileSync.ItemFunctions.GetItem(Common.gblUser.email, Common.gblUser.password, oitem)
 
         Catch ex As Exception
             Common.WriteLog("Error: " & System.DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
@@ -825,7 +811,7 @@ Public Class ctlFileWeb
                 Dim I As Integer
                 For I = 0 To coll.GetItemLinkResult.Count - 1
                     Dim item As FileSync.Item
-                    item = CType(coll.GetItemLinkResult(I), FileSync.Item)
+                    item = coll.GetItemLinkResult(I)
                     Dim FilePath As String
                     FilePath = CType(item.item_path_details, String)
                     If File.Exists(FilePath) Then
@@ -892,8 +878,6 @@ Public Class ctlFileWeb
 
 
                         Try
-                            Dim coll2 As New Collection
-
                             oitem.History = 4
                             FileSync.ItemFunctions.UpdateHistory(Common.gblUser.email, Common.gblUser.password, oitem)
                             Dim iCounter As Short = 0
@@ -928,9 +912,7 @@ Public Class ctlFileWeb
     End Sub
     Private Function GetAllLinkItems(ByVal sActiveItemID As String, ByRef coll As Object) As Boolean
         Try
-            Dim bresult As Boolean
-            bresult = FileSync.ItemFunctions.GetAllLinkItems(Common.gblUser.email, Common.gblUser.password, Common.gblDeviceID, sActiveItemID, coll)
-            Return bresult
+            Return FileSync.ItemFunctions.GetAllLinkItems(Common.gblUser.email, Common.gblUser.password, Common.gblDeviceID, sActiveItemID, coll)
 
         Catch ex As Exception
             Common.WriteLog("Error: " & System.DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
@@ -995,10 +977,7 @@ Public Class ctlFileWeb
     Private Function GetProfile() As String
 
         Try
-            Dim sResult As String = ""
-            sResult = System.Environment.UserName
-
-            Return sResult
+            Return System.Environment.UserName
 
         Catch ex As Exception
             Common.WriteLog("Error: " & System.DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
