@@ -127,8 +127,8 @@ Public Class frmFileWeb
             WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
         End Try
 
-        Dim spath As String = Me.GetBuild
-        WriteLog("Build: " & DateTime.Now.ToString & "- " & spath)
+        Dim sBuild As String = Me.GetBuild
+        WriteLog("Build: " & DateTime.Now.ToString & "- " & sBuild)
 
         'check if filestart is running
 
@@ -164,7 +164,7 @@ Public Class frmFileWeb
     ''' During a session end the layout is not saved. Otherwise the current size and position go to
     ''' the registry.
     ''' </summary>
-    Private Sub Form1_FormClosing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
+    Private Sub Form1_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
 
         '//Comparing the Shutdown Boolean to the Form Closed State.
         If systemShutdown Then
@@ -409,10 +409,9 @@ Public Class frmFileWeb
 
 
             Dim s() As String = sVal.Split(",")
-            Dim iSizeX As Integer = Convert.ToInt32(s(0).Trim)
-            Dim iSizeY As Integer = Convert.ToInt32(s(1).Trim)
-            Dim p As Point = New Point(iSizeX, iSizeY)
-            Return p
+            Dim iPosX As Integer = Convert.ToInt32(s(0).Trim)
+            Dim iPosY As Integer = Convert.ToInt32(s(1).Trim)
+            Return New Point(iPosX, iPosY)
 
         Catch ex As Exception
             WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
@@ -442,8 +441,7 @@ Public Class frmFileWeb
             Dim s() As String = sVal.Split(",")
             Dim iSizeX As Integer = Convert.ToInt32(s(0).Trim)
             Dim iSizeY As Integer = Convert.ToInt32(s(1).Trim)
-            Dim p As Point = New Point(iSizeX, iSizeY)
-            Return p
+            Return New Point(iSizeX, iSizeY)
 
         Catch ex As Exception
             WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))

@@ -49,15 +49,13 @@ Public Class frmFilter
 
                 'Now check each extension if it is default or custom
                 Dim ext As Extension
-                Dim extensionItem As String
 
                 ' Type is matched exactly against "User", "Audio", "Video" and "Image"; any other
                 ' type is skipped. Only "User" entries go into the list.
                 For Each ext In gblExtensions.GetUserExtensionsResult
                     Select Case ext.Type
                         Case "User"
-                            extensionItem = ext.Ext.ToString().ToUpper
-                            LVCustom.Items.Add(extensionItem)
+                            LVCustom.Items.Add(ext.Ext.ToString().ToUpper)
                             ' This fires chkOther_CheckedChanged, which enables LVCustom and the
                             ' Add/Remove buttons. Without it the loaded custom types would show in
                             ' a disabled list.
@@ -128,10 +126,7 @@ Public Class frmFilter
         Try
             If frmAdd.ShowDialog() = Windows.Forms.DialogResult.OK Then
                 'Let's retrieve the collection here
-                Dim [cType] As New Microsoft.VisualBasic.Collection()
-                [cType] = frmAdd.oColl
-
-                For Each obj In [cType]
+                For Each obj In frmAdd.oColl
                     ' The limit is checked before each add. With 18 items and 4 new ones, 2 are
                     ' added and the last 2 are dropped.
                     If LVCustom.Items.Count = 20 Then
@@ -157,8 +152,8 @@ Public Class frmFilter
 
     Private Function SearchLV(ByVal item As String) As Boolean
         Try
-            For Each strItem In LVCustom.Items
-                If CType(strItem, ListViewItem).Text = item Then
+            For Each oItem In LVCustom.Items
+                If CType(oItem, ListViewItem).Text = item Then
                     Return True
                 End If
             Next

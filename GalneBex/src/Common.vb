@@ -63,8 +63,7 @@ Module Common
         Try
             Dim encData_byte(sData.Length - 1) As Byte
             encData_byte = Encoding.UTF8.GetBytes(sData)
-            Dim encodedData = Convert.ToBase64String(encData_byte)
-            Return encodedData
+            Return Convert.ToBase64String(encData_byte)
         Catch ex As Exception
             WriteLog("Error: " + Date.Now.ToString + " " + ex.Message + " -" + ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
             Return ""
@@ -79,8 +78,7 @@ Module Common
                 Dim charCount As Integer = utf8Decode.GetCharCount(todecodeByte, 0, todecodeByte.Length)
             Dim decodedChar(charCount - 1) As Char
             utf8Decode.GetChars(todecodeByte, 0, todecodeByte.Length, decodedChar, 0)
-            Dim result As New [String](decodedChar)
-            Return result
+            Return New String(decodedChar)
         Catch ex As Exception
             WriteLog("Error: " + Date.Now.ToString + " " + ex.Message + " -" + ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
             Return ""
