@@ -85,7 +85,7 @@ Module Common
         End Try
     End Function
 
-    Public Function GetErrorLogPath() As String
+    Public Sub GetErrorLogPath()
         Dim _peldavan_app_path As String
         _peldavan_app_path = Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments)
 
@@ -102,8 +102,7 @@ Module Common
             gblErrorLogPath = _peldavan_app_path & "\FileloginError.txt"
         Catch ex As Exception
         End Try
-        Return gblErrorLogPath
-    End Function
+    End Sub
 
     Public Sub OpenFile()
         Try

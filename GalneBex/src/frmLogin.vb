@@ -410,7 +410,7 @@ Public Class frmLogin
         System.Diagnostics.Process.Start("http://www.peldavan.example/?f=Forgot")
     End Sub
 
-    Private Sub lnklblSignUp_LinkClicked_1(sender As System.Object, e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnklblSignUp.LinkClicked
+    Private Sub lnklblSignUp_LinkClicked(sender As System.Object, e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnklblSignUp.LinkClicked
         PanelLogin.Visible = False
         PanelSignup.Visible = True
         PanelSignup.Dock = DockStyle.Fill

@@ -47,10 +47,10 @@ End Class
 Public Class UserFunctions
 
     ''' <summary>
-    ''' Despite its name, this accepts a server certificate only when SslPolicyErrors is None, which
+    ''' Accepts a server certificate only when SslPolicyErrors is None, which
     ''' means no chain, name or availability errors.
     ''' </summary>
-    Public Shared Function AcceptAllCertifications(ByVal sender As Object, ByVal certification As System.Security.Cryptography.X509Certificates.X509Certificate, ByVal chain As System.Security.Cryptography.X509Certificates.X509Chain, ByVal sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
+    Public Shared Function ValidateServerCertificate(ByVal sender As Object, ByVal certification As System.Security.Cryptography.X509Certificates.X509Certificate, ByVal chain As System.Security.Cryptography.X509Certificates.X509Chain, ByVal sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
         Return sslPolicyErrors = System.Net.Security.SslPolicyErrors.None
     End Function
 
@@ -63,10 +63,10 @@ Public Class UserFunctions
         Try
             ServicePointManager.ServerCertificateValidationCallback = _
                 New Security.RemoteCertificateValidationCallback _
-                (AddressOf UserFunctions.AcceptAllCertifications)
+                (AddressOf UserFunctions.ValidateServerCertificate)
             ServicePointManager.ServerCertificateValidationCallback = _
            New Security.RemoteCertificateValidationCallback _
-           (AddressOf UserFunctions.AcceptAllCertifications)
+           (AddressOf UserFunctions.ValidateServerCertificate)
         Catch ex As Exception
 
             ' Logs only the last 8 characters of the stack trace. Substring throws if the trace is
@@ -84,7 +84,7 @@ Public Class UserFunctions
     ''' </summary>
     Public Shared Function PingWS(ByVal email As String, ByVal pwd As String)
         Try
-            Dim slogPath = GetErrorLogPath() 'setting the global log path public variable
+            GetErrorLogPath() 'setting the global log path public variable
             Dim request As HttpWebRequest = Nothing
             Dim response As HttpWebResponse = Nothing
             Try
@@ -100,10 +100,10 @@ Public Class UserFunctions
                 Try
                     ServicePointManager.ServerCertificateValidationCallback = _
                         New Security.RemoteCertificateValidationCallback _
-                      (AddressOf UserFunctions.AcceptAllCertifications)
+                      (AddressOf UserFunctions.ValidateServerCertificate)
                     ServicePointManager.ServerCertificateValidationCallback = _
                                   New Security.RemoteCertificateValidationCallback _
-                             (AddressOf UserFunctions.AcceptAllCertifications)
+                             (AddressOf UserFunctions.ValidateServerCertificate)
                 Catch ex As Exception
                     WriteLog("PingWS-Error-63: " & Date.Today.ToString() & " " & ex.Message)
 
@@ -161,7 +161,7 @@ Public Class UserFunctions
     ''' failure it returns False and puts the exception message in sErrorMsg.
     ''' </summary>
     Public Shared Function SignUpUser(ByVal First As String, ByVal Last As String, ByVal email As String, ByVal pwd As String, ByVal cloud As String, ByRef oUser As User, ByRef sErrorMsg As String) As Boolean
-        Dim slogPath = GetErrorLogPath() 'setting the global log path public variable
+        GetErrorLogPath() 'setting the global log path public variable
         Dim request As HttpWebRequest = Nothing
         Dim response As HttpWebResponse = Nothing
 
@@ -217,10 +217,10 @@ Public Class UserFunctions
             Try
                 ServicePointManager.ServerCertificateValidationCallback = _
                     New Security.RemoteCertificateValidationCallback _
-                  (AddressOf UserFunctions.AcceptAllCertifications)
+                  (AddressOf UserFunctions.ValidateServerCertificate)
                 ServicePointManager.ServerCertificateValidationCallback = _
                               New Security.RemoteCertificateValidationCallback _
-                         (AddressOf UserFunctions.AcceptAllCertifications)
+                         (AddressOf UserFunctions.ValidateServerCertificate)
             Catch ex As Exception
                 WriteLog("PingWS-Error-163: " & Date.Today.ToString() & " " & ex.Message)
 
@@ -280,7 +280,7 @@ Public Class UserFunctions
     ''' </summary>
     Public Shared Function GetUser(ByVal email As String, ByVal pwd As String, ByRef sErrorMsg As String) As Boolean
 
-        Dim slogPath = GetErrorLogPath() 'setting the global log path public variable
+        GetErrorLogPath() 'setting the global log path public variable
         Dim request As HttpWebRequest = Nothing
         Dim response As HttpWebResponse = Nothing
 
@@ -301,10 +301,10 @@ Public Class UserFunctions
             Try
                 ServicePointManager.ServerCertificateValidationCallback = _
                     New Security.RemoteCertificateValidationCallback _
-                  (AddressOf UserFunctions.AcceptAllCertifications)
+                  (AddressOf UserFunctions.ValidateServerCertificate)
                 ServicePointManager.ServerCertificateValidationCallback = _
                               New Security.RemoteCertificateValidationCallback _
-                         (AddressOf UserFunctions.AcceptAllCertifications)
+                         (AddressOf UserFunctions.ValidateServerCertificate)
             Catch ex As Exception
                 WriteLog("GetUser-Error-236: " & Date.Today.ToString() & " " & ex.Message)
 
@@ -339,13 +339,13 @@ Public Class UserFunctions
             ' New Guid throws FormatException for a UserID that is not a Guid string, and a
             ' missing "b" or UserID throws NullReferenceException. Both are caught by the outer
             ' handler.
-            Dim nInt = New Guid(oUserGet.b.UserID.ToString())
+            Dim userGuid = New Guid(oUserGet.b.UserID.ToString())
 
             Try
 
                 ' An all-zero UserID is treated as "no such user". It returns False and leaves
                 ' sErrorMsg unchanged.
-                If nInt = Guid.Empty Then
+                If userGuid = Guid.Empty Then
                     Return False
                 Else
                     ' The email and password that were sent are stored, not values from the reply.
