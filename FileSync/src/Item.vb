@@ -28,12 +28,12 @@ Public Class Item
     Private _sync_item_created_date
     Private _matchingbit
     Private _device_id
-    Private _OrigFileSyncBit
+    Private _OrigFailSyncBit
     Private _ItemTagID
     Private _NewItemTagID
     Private _IsItemUploaded
     Private _CRC
-    Private _OrigFileSyncBitModifiedDate
+    Private _OrigFailSyncBitModifiedDate
     Private _OpenedFilePath
 
     ''' <summary>
@@ -46,7 +46,7 @@ Public Class Item
 
     Private _Mime
     Private _MaxRecentItems
-    Private _HistoryItem
+    Private _History
 
     Private _AIParentFile
 
@@ -59,15 +59,12 @@ Public Class Item
         End Set
     End Property
 
-    ''' <summary>
-    ''' This property is backed by _HistoryItem.
-    ''' </summary>
     Property History
         Get
-            Return _HistoryItem
+            Return _History
         End Get
         Set(ByVal value)
-            _HistoryItem = value
+            _History = value
         End Set
     End Property
 
@@ -121,16 +118,12 @@ Public Class Item
         End Set
     End Property
 
-    ''' <summary>
-    ''' This property is backed by _OrigFileSyncBitModifiedDate, so the property name and the field
-    ''' name differ. Search for both when renaming.
-    ''' </summary>
     Property origfailedsyncbitmodifieddate
         Get
-            Return _OrigFileSyncBitModifiedDate
+            Return _OrigFailSyncBitModifiedDate
         End Get
         Set(ByVal value)
-            _OrigFileSyncBitModifiedDate = value
+            _OrigFailSyncBitModifiedDate = value
         End Set
     End Property
 
@@ -174,15 +167,12 @@ Public Class Item
         End Set
     End Property
 
-    ''' <summary>
-    ''' This property is backed by _OrigFileSyncBit, not a field with a matching name.
-    ''' </summary>
     Property OrigFailSyncBit
         Get
-            Return _OrigFileSyncBit
+            Return _OrigFailSyncBit
         End Get
         Set(ByVal value)
-            _OrigFileSyncBit = value
+            _OrigFailSyncBit = value
         End Set
     End Property
 

@@ -55,12 +55,12 @@ Public Class ProcessItems
                         ' one, so nothing is deleted.
                         For Each fl As IO.FileInfo In AllFiles
                             If oItem2.old_FileName Is Nothing Then
-                                If oItem2.item_name = fl.Name.ToString Then
+                                If oItem2.item_name = fl.Name Then
                                     bIsInFolder = True
                                     Exit For
                                 End If
                             Else
-                                If oItem2.item_name = fl.Name.ToString Or oItem2.old_FileName = fl.Name.ToString Then
+                                If oItem2.item_name = fl.Name Or oItem2.old_FileName = fl.Name Then
                                     bIsInFolder = True
                                     Exit For
                                 End If
@@ -117,7 +117,7 @@ Public Class ProcessItems
         Try
             For Each fl As IO.FileInfo In allFiles
                 Try
-                    Dim sFileName As String = fl.Name.ToString
+                    Dim sFileName As String = fl.Name
                     Dim oItem As New Item
                     Dim sTagID As String = ""
                     oItem.item_name = sFileName
@@ -279,8 +279,8 @@ Public Class ProcessItems
                         If colWatcher.Count > 0 Then
                             bIsInCollection = False
                             For index2 = 1 To colWatcher.Count
-                                Dim obj1 = colWatcher.Item(index2)
-                                If obj1.File.item_name = WatcherObj.File.Name Then
+                                Dim oWatcher = colWatcher.Item(index2)
+                                If oWatcher.File.item_name = WatcherObj.File.Name Then
                                     bIsInCollection = True
                                     Exit For
                                 End If
@@ -383,9 +383,9 @@ goloop:
             ' After a first failure, such as a read-only file inside, read-only is cleared on
             ' every file in the tree and the delete is tried again. An error in this retry is not
             ' caught here and reaches the caller.
-            Dim files1() As String = IO.Directory.GetFiles(sRIPath, "*", IO.SearchOption.AllDirectories)
-            For Each file2 As String In files1
-                SetFileReadWrite(file2, True)
+            Dim aryFiles() As String = IO.Directory.GetFiles(sRIPath, "*", IO.SearchOption.AllDirectories)
+            For Each sFile As String In aryFiles
+                SetFileReadWrite(sFile, True)
             Next
 
             If IO.Directory.Exists(sRIPath) Then
@@ -424,16 +424,16 @@ goloop:
     Public Shared Function IsNewItemDateNewer(ByVal sSourcePath As String, ByVal sDestinationPath As String) As Boolean
         Try
             If sSourcePath.ToUpper = sDestinationPath.ToUpper Then Return False
-            Dim fl2 As New IO.FileInfo(sSourcePath)
+            Dim flSource As New IO.FileInfo(sSourcePath)
             If sDestinationPath.Length > 0 Then
-                Dim fillArray As New IO.FileInfo(sDestinationPath)
-                If fl2.Exists = False Then
+                Dim flDestination As New IO.FileInfo(sDestinationPath)
+                If flSource.Exists = False Then
                     Return False
                 End If
 
-                If fillArray.Exists Then
-                    Dim dtMySelectedItem As Date = fl2.LastWriteTime
-                    Dim dtCurrent As Date = fillArray.LastWriteTime
+                If flDestination.Exists Then
+                    Dim dtMySelectedItem As Date = flSource.LastWriteTime
+                    Dim dtCurrent As Date = flDestination.LastWriteTime
                     If dtCurrent < dtMySelectedItem Then
                         Return True
                     ElseIf dtCurrent = dtMySelectedItem Then
@@ -445,7 +445,7 @@ goloop:
                     Return False
                 End If
             Else
-                fl2 = Nothing
+                flSource = Nothing
             End If
 
         Catch ex As Exception
@@ -461,8 +461,7 @@ goloop:
 #Region "Delete Item"
     Public Shared Function DeleteItem(ByVal sActiveItemID As String) As Boolean
         Try
-            Dim r As Boolean = ItemFunctions.DeleteItem(gblUser.email, gblUser.password, gblDeviceID, sActiveItemID)
-            Return r
+            Return ItemFunctions.DeleteItem(gblUser.email, gblUser.password, gblDeviceID, sActiveItemID)
         Catch ex As Exception
             WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
         End Try
@@ -522,8 +521,7 @@ goloop:
 
     Public Shared Function GetAllItemsByNameFromDB(ByVal oitem As Item, ByRef coll As Object) As Boolean
         Try
-            Dim r As Boolean = ItemFunctions.GetAllItemsByName(gblUser.email, gblUser.password, oitem, coll)
-            Return r
+            Return ItemFunctions.GetAllItemsByName(gblUser.email, gblUser.password, oitem, coll)
         Catch ex As Exception
             WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
         End Try
@@ -582,7 +580,6 @@ goloop:
             If bAccessed = False Or sValue.Length < 1 Then
                 Dim fname As String = ""
                 Dim destination As String = ""
-                Dim uuid As Guid = Guid.NewGuid()
                 ' Temp copies get the "~(1)" prefix. CheckFileNameIsValid rejects names starting
                 ' with "~(", so these copies are never registered as items.
                 Dim sAddToTempFile As String = "~(1)"
@@ -643,7 +640,6 @@ goloop:
         Catch ex As Exception
             Dim fname As String = ""
             Dim destination As String = ""
-            Dim uuid As Guid = Guid.NewGuid()
             Dim sAddToTempFile As String = "~(1)"
             Try
                 fname = oFile.Name
@@ -653,11 +649,11 @@ goloop:
                 ' before the copy can be opened for hashing.
                 IO.File.Copy(oFile.FullName, destination, True)
                 Try
-                    Dim attributes2 As IO.FileAttributes = IO.File.GetAttributes(destination)
+                    Dim attributes As IO.FileAttributes = IO.File.GetAttributes(destination)
                     Dim file As New IO.FileInfo(destination)
                     If file.IsReadOnly Then
-                        IO.File.SetAttributes(destination, attributes2 Xor IO.FileAttributes.ReadOnly)
-                        attributes2 = 0
+                        IO.File.SetAttributes(destination, attributes Xor IO.FileAttributes.ReadOnly)
+                        attributes = 0
                     End If
                 Catch ex1 As Exception
                     WriteLog("Error: " & DateTime.Now.ToString & " " & ex1.Message & " -" & ex1.StackTrace.Substring(ex1.StackTrace.Length - 8, 8))
@@ -685,32 +681,32 @@ goloop:
         Return ItemID
     End Function
     ''' <summary>
-    ''' Clears read-only and deletes file2, waits 500 ms, and calls itself again while the file is
+    ''' Clears read-only and deletes sTempFile, waits 500 ms, and calls itself again while the file is
     ''' still there. It repeats until the file is gone or an error is logged; deleting a file that
     ''' does not exist raises no error.
     ''' </summary>
-    Public Shared Sub DeleteTempFile(ByVal file2 As String, ByVal oFile As IO.FileInfo)
+    Public Shared Sub DeleteTempFile(ByVal sTempFile As String, ByVal oFile As IO.FileInfo)
         Try
 
-            Dim file2a As New IO.FileInfo(file2)
-            If file2a.IsReadOnly Then
+            Dim flTempFile As New IO.FileInfo(sTempFile)
+            If flTempFile.IsReadOnly Then
                 Try
 
-                    Dim attributes4 As IO.FileAttributes = IO.File.GetAttributes(file2)
-                    IO.File.SetAttributes(file2, attributes4 Xor IO.FileAttributes.ReadOnly)
-                    attributes4 = 0
+                    Dim attributes As IO.FileAttributes = IO.File.GetAttributes(sTempFile)
+                    IO.File.SetAttributes(sTempFile, attributes Xor IO.FileAttributes.ReadOnly)
+                    attributes = 0
                     System.Threading.Thread.Sleep(500)
 
                 Catch ex As Exception
                     WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
                 End Try
             End If
-            IO.File.Delete(file2)
+            IO.File.Delete(sTempFile)
 
             System.Threading.Thread.Sleep(500)
 
-            If CheckFileExists(file2) Then
-                DeleteTempFile(file2, oFile)
+            If CheckFileExists(sTempFile) Then
+                DeleteTempFile(sTempFile, oFile)
             End If
         Catch ex As Exception
             WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
@@ -720,8 +716,7 @@ goloop:
 
     Public Shared Function GetExtensionFromDB() As Boolean
         Try
-            Dim b As Boolean = ItemFunctions.GetExtensions(gblUser.email, gblUser.password, gblExtensions)
-            Return b
+            Return ItemFunctions.GetExtensions(gblUser.email, gblUser.password, gblExtensions)
         Catch ex As Exception
             WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
         End Try
@@ -731,8 +726,7 @@ goloop:
 
     Public Shared Function GetItemByNameFromDB(ByRef oitem As Item) As Boolean
         Try
-            Dim r As Boolean = ItemFunctions.GetItemByName(gblUser.email, gblUser.password, oitem)
-            Return r
+            Return ItemFunctions.GetItemByName(gblUser.email, gblUser.password, oitem)
         Catch ex As Exception
             WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
         End Try
@@ -847,13 +841,13 @@ goloop:
                 ' attribute.
                 Try
 
-                    Dim attributes3 As IO.FileAttributes = IO.File.GetAttributes(sPath)
+                    Dim attributes As IO.FileAttributes = IO.File.GetAttributes(sPath)
                     Dim file As New IO.FileInfo(sPath)
                     If file.IsReadOnly Then
                         bIsReadOnly = True
-                        IO.File.SetAttributes(sPath, attributes3 Xor IO.FileAttributes.ReadOnly)
+                        IO.File.SetAttributes(sPath, attributes Xor IO.FileAttributes.ReadOnly)
                     End If
-                    attributes3 = 0
+                    attributes = 0
                 Catch ex1 As Exception
                     WriteLog("Error: " & DateTime.Now.ToString & " " & ex1.Message)
                 End Try
@@ -1006,15 +1000,13 @@ goloop:
                                             WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
                                         End Try
                                         Try
-                                            Dim creationTime As Date = fl.CreationTime
-                                            .item_created_date = creationTime.ToString("MM/dd/yyyy hh:mm:ss.fffffff tt")
+                                            .item_created_date = fl.CreationTime.ToString("MM/dd/yyyy hh:mm:ss.fffffff tt")
                                         Catch ex As Exception
                                             WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
                                         End Try
 
                                         Try
-                                            Dim lastWrite As Date = fl.LastWriteTime
-                                            .item_modified_date = lastWrite.ToString("MM/dd/yyyy hh:mm:ss.fffffff tt")
+                                            .item_modified_date = fl.LastWriteTime.ToString("MM/dd/yyyy hh:mm:ss.fffffff tt")
                                         Catch ex As Exception
                                             WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
                                         End Try
@@ -1170,8 +1162,7 @@ goloop:
     End Sub
     Public Shared Function AddLinktoDb(ByVal oLinkitem As Item, ByVal oitem As Item) As Boolean
         Try
-            Dim bCreated As Boolean = ItemFunctions.AddLinkItem(gblUser.email, gblUser.password, oitem.item_ID, oLinkitem)
-            Return bCreated
+            Return ItemFunctions.AddLinkItem(gblUser.email, gblUser.password, oitem.item_ID, oLinkitem)
         Catch ex As Exception
             WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
         End Try
@@ -1185,8 +1176,8 @@ goloop:
     ''' </summary>
     Public Shared Function SearchFileInCollection(ByVal sFileName As String, ByVal colwatcher As Collection) As Boolean
         Try
-            For Each coll In colwatcher
-                If coll.File.item_name = sFileName Then
+            For Each oWatcher In colwatcher
+                If oWatcher.File.item_name = sFileName Then
                     Return True
                 End If
             Next
@@ -1246,20 +1237,16 @@ goloop:
     End Function
 
 
-    Public Shared Function getowner(ByVal Target_Dir As String) As String
-        Dim owner As String
+    Public Shared Function getowner(ByVal sFilePath As String) As String
         Try
-            Dim DirInfo As IO.FileInfo = New IO.FileInfo(Target_Dir)
-            Dim dirAcl As FileSecurity = DirInfo.GetAccessControl()
-            Dim sid = DirectCast(dirAcl.GetOwner(GetType(System.Security.Principal.NTAccount)), System.Security.Principal.NTAccount)
-            DirInfo = Nothing
-            dirAcl = Nothing
+            Dim fiTarget As IO.FileInfo = New IO.FileInfo(sFilePath)
+            Dim fileAcl As FileSecurity = fiTarget.GetAccessControl()
+            Dim ownerAccount = DirectCast(fileAcl.GetOwner(GetType(System.Security.Principal.NTAccount)), System.Security.Principal.NTAccount)
+            fiTarget = Nothing
+            fileAcl = Nothing
             Dim index As Integer = 0
-            index = (sid.ToString.LastIndexOf("\"))
-            Dim sname As String = ""
-            sname = sid.ToString.Substring(index + 1)
-            owner = sname
-            Return owner
+            index = (ownerAccount.ToString.LastIndexOf("\"))
+            Return ownerAccount.ToString.Substring(index + 1)
         Catch ex As Exception
             WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
             Return ""
@@ -1379,8 +1366,7 @@ goloop:
 
         Try
 
-            Dim uuid As Guid = Guid.NewGuid()
-            sGuidTagID = uuid.ToString
+            sGuidTagID = Guid.NewGuid().ToString
 
             If sResetTagID.Length > 0 Then
                 sTagIDToSearch = sResetTagID
@@ -1414,8 +1400,7 @@ goloop:
                                     sIndTagID = sTagIDToSearch
 
                                 Else
-                                    Dim uuid2 As Guid = Guid.NewGuid()
-                                    sIndTagID = uuid2.ToString
+                                    sIndTagID = Guid.NewGuid().ToString
                                     sTagIDToSearch = sIndTagID
 
                                 End If
@@ -1521,9 +1506,7 @@ goloop:
     Public Shared Function UpdateItemInDB(ByVal item As Item) As Boolean
         Try
 
-            Dim bUpdated As Boolean = ItemFunctions.UpdateItem(gblUser.email, gblUser.password, item)
-
-            Return bUpdated
+            Return ItemFunctions.UpdateItem(gblUser.email, gblUser.password, item)
         Catch ex As Exception
             ' Errors here are not logged; the caller only sees False.
             Return False
@@ -1540,8 +1523,8 @@ goloop:
 
             If prop.ValueType Is GetType(String()) Then
 
-                Dim arraycall() As String = value.Split(New Char() {CChar(";")}, StringSplitOptions.RemoveEmptyEntries)
-                TryCast(prop, Microsoft.WindowsAPICodePack.Shell.PropertySystem.ShellProperty(Of String())).Value = arraycall
+                Dim aryValues() As String = value.Split(New Char() {CChar(";")}, StringSplitOptions.RemoveEmptyEntries)
+                TryCast(prop, Microsoft.WindowsAPICodePack.Shell.PropertySystem.ShellProperty(Of String())).Value = aryValues
 
             End If
             If prop.ValueType Is GetType(String) Then
@@ -1551,8 +1534,7 @@ goloop:
             End If
             SetPropertyValue = True
             Try
-                Dim lastWrite As Date = oFile.LastWriteTime
-                oItem.item_modified_date = lastWrite.ToString("MM/dd/yyyy hh:mm:ss.fffffff tt")
+                oItem.item_modified_date = oFile.LastWriteTime.ToString("MM/dd/yyyy hh:mm:ss.fffffff tt")
             Catch ex As Exception
                 WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
             End Try
@@ -1599,10 +1581,10 @@ goloop:
     Public Shared Function SearchFileInResetCollection(ByVal oFile As IO.FileInfo, ByVal colResetTagIDWatcher As Collection) As Boolean
         Try
             If (colResetTagIDWatcher Is Nothing) Then Exit Try
-            For Each coll As WatcherObj In colResetTagIDWatcher
+            For Each oWatcher As WatcherObj In colResetTagIDWatcher
                 ' Matches on file name only, so files with the same name in different folders
                 ' count as one entry. A Nothing collection gives False.
-                If coll.File.Name = oFile.Name Then
+                If oWatcher.File.Name = oFile.Name Then
                     Return True
                 End If
             Next

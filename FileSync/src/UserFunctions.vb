@@ -12,7 +12,7 @@ Imports System.Web.Script.Serialization
 Imports System.Text
 Imports System.Environment
 Public Class UserFunctions
-    Public Shared Function AcceptAllCertifications(ByVal sender As Object, ByVal certification As System.Security.Cryptography.X509Certificates.X509Certificate, ByVal chain As System.Security.Cryptography.X509Certificates.X509Chain, ByVal sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
+    Public Shared Function ValidateServerCertificate(ByVal sender As Object, ByVal certification As System.Security.Cryptography.X509Certificates.X509Certificate, ByVal chain As System.Security.Cryptography.X509Certificates.X509Chain, ByVal sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
         ' Accepts a server certificate only when SslPolicyErrors is None, so a name mismatch,
         ' untrusted chain or missing certificate makes GetResponse throw and the calling method
         ' return False.
@@ -28,8 +28,8 @@ Public Class UserFunctions
             ' ServerCertificateValidationCallback is a static, process-wide setting, so it applies
             ' to every HttpWebRequest the process makes, not only these calls. Assigning the same
             ' handler again leaves it unchanged.
-            Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
-            ServicePointManager.ServerCertificateValidationCallback = AddressOf UserFunctions.AcceptAllCertifications
+            Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
+            ServicePointManager.ServerCertificateValidationCallback = AddressOf UserFunctions.ValidateServerCertificate
         Catch ex As Exception
             ' Only the last 8 characters of the stack trace are logged. For a 200-character trace
             ' that is characters 192 to 199.
@@ -67,8 +67,8 @@ Public Class UserFunctions
         Common.GetErrorLogPath()
 
         Try
-            System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
-            ServicePointManager.ServerCertificateValidationCallback = AddressOf UserFunctions.AcceptAllCertifications
+            System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
+            ServicePointManager.ServerCertificateValidationCallback = AddressOf UserFunctions.ValidateServerCertificate
         Catch ex As Exception
             Common.WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
         End Try
@@ -138,8 +138,8 @@ Public Class UserFunctions
         Common.GetErrorLogPath()
 
         Try
-            System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
-            ServicePointManager.ServerCertificateValidationCallback = AddressOf UserFunctions.AcceptAllCertifications
+            System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
+            ServicePointManager.ServerCertificateValidationCallback = AddressOf UserFunctions.ValidateServerCertificate
         Catch ex As Exception
             Common.WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
         End Try
@@ -257,8 +257,8 @@ Public Class UserFunctions
         Common.GetErrorLogPath()
 
         Try
-            System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
-            ServicePointManager.ServerCertificateValidationCallback = AddressOf UserFunctions.AcceptAllCertifications
+            System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
+            ServicePointManager.ServerCertificateValidationCallback = AddressOf UserFunctions.ValidateServerCertificate
         Catch ex As Exception
             Common.WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
         End Try
@@ -338,8 +338,8 @@ Public Class UserFunctions
         Common.GetErrorLogPath()
 
         Try
-            System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
-            ServicePointManager.ServerCertificateValidationCallback = AddressOf UserFunctions.AcceptAllCertifications
+            System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
+            ServicePointManager.ServerCertificateValidationCallback = AddressOf UserFunctions.ValidateServerCertificate
         Catch ex As Exception
             Common.WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
         End Try
@@ -416,8 +416,8 @@ Public Class UserFunctions
         Common.GetErrorLogPath()
 
         Try
-            System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
-            ServicePointManager.ServerCertificateValidationCallback = AddressOf UserFunctions.AcceptAllCertifications
+            System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
+            ServicePointManager.ServerCertificateValidationCallback = AddressOf UserFunctions.ValidateServerCertificate
         Catch ex As Exception
             Common.WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
         End Try
@@ -469,8 +469,8 @@ Public Class UserFunctions
         Common.GetErrorLogPath()
 
         Try
-            System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
-            ServicePointManager.ServerCertificateValidationCallback = AddressOf UserFunctions.AcceptAllCertifications
+            System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
+            ServicePointManager.ServerCertificateValidationCallback = AddressOf UserFunctions.ValidateServerCertificate
         Catch ex As Exception
             Common.WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
         End Try
@@ -541,8 +541,8 @@ Public Class UserFunctions
         Common.GetErrorLogPath()
 
         Try
-            System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
-            ServicePointManager.ServerCertificateValidationCallback = AddressOf UserFunctions.AcceptAllCertifications
+            System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
+            ServicePointManager.ServerCertificateValidationCallback = AddressOf UserFunctions.ValidateServerCertificate
         Catch ex As Exception
             Common.WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
         End Try
@@ -594,8 +594,8 @@ Public Class UserFunctions
         Common.GetErrorLogPath()
 
         Try
-            System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
-            ServicePointManager.ServerCertificateValidationCallback = AddressOf UserFunctions.AcceptAllCertifications
+            System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
+            ServicePointManager.ServerCertificateValidationCallback = AddressOf UserFunctions.ValidateServerCertificate
         Catch ex As Exception
             Common.WriteLog("Error: " & DateTime.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
         End Try
