@@ -51,8 +51,7 @@ Partial Module Initialize
                     For Each oFile As FileInfo In lstAIFiles
                         Try
 
-                                Dim fname As String = oFile.Name.ToString
-                            If oItem.item_name = fname Then
+                            If oItem.item_name = oFile.Name Then
                                 hasItem = True
                                 Exit For
                             End If
@@ -171,7 +170,7 @@ Partial Module Initialize
                 For Each foFile As FileInfo In dirListAI
                     Try
 
-                        If fiRI.Name = foFile.Name.ToString() Then
+                        If fiRI.Name = foFile.Name Then
                             hasMatch = True
                             Exit For
                         End If

@@ -35,9 +35,7 @@ Partial Module Initialize
     End Function
     Private Function GetAllHistoryItems(ByRef coll As Object, ByVal HistoryValue As Integer) As Boolean
         Try
-            Dim bRet As Boolean = False
-            bRet = FileSync.ItemFunctions.GetAllHistoryItems(gblUser.email, gblUser.password, gblDeviceID, HistoryValue, coll)
-            Return bRet
+            Return FileSync.ItemFunctions.GetAllHistoryItems(gblUser.email, gblUser.password, gblDeviceID, HistoryValue, coll)
         Catch ex As Exception
             WriteLog("Error: " & Date.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
         End Try
@@ -45,9 +43,7 @@ Partial Module Initialize
     End Function
     Private Function GetAllActiveItems(ByRef coll As Object, Optional ByVal bUseDeviceID As Boolean = False) As Boolean
         Try
-            Dim bRet As Boolean = False
-            bRet = FileSync.ItemFunctions.GetAllActiveItems(gblUser.email, gblUser.password, "null", coll)
-            Return bRet
+            Return FileSync.ItemFunctions.GetAllActiveItems(gblUser.email, gblUser.password, "null", coll)
         Catch ex As Exception
             WriteLog("Error: " & Date.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
         End Try
@@ -55,9 +51,7 @@ Partial Module Initialize
     End Function
     Private Function GetAllLinkItems(ByVal sActiveItemID As String, ByRef coll As Object) As Boolean
         Try
-            Dim bRet As Boolean = False
-            bRet = FileSync.ItemFunctions.GetAllLinkItems(gblUser.email, gblUser.password, gblDeviceID, sActiveItemID, coll)
-            Return bRet
+            Return FileSync.ItemFunctions.GetAllLinkItems(gblUser.email, gblUser.password, gblDeviceID, sActiveItemID, coll)
         Catch ex As Exception
             WriteLog("Error: " & Date.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
         End Try
@@ -122,10 +116,7 @@ Partial Module Initialize
 
     Private Function UpdateFailedSyncBitInDB(ByVal item As FileSync.Item) As Boolean
         Try
-            Dim bRet As Boolean
-            bRet = FileSync.ItemFunctions.UpdateFailSyncBit(gblUser.email, gblUser.password, item)
-
-            Return bRet
+            Return FileSync.ItemFunctions.UpdateFailSyncBit(gblUser.email, gblUser.password, item)
         Catch ex As Exception
             WriteLog("Error: " & Date.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
         End Try
@@ -134,10 +125,7 @@ Partial Module Initialize
 
     Private Function UpdateItemTagIDInDB(ByVal item As FileSync.Item) As Boolean
         Try
-            Dim bRet As Boolean
-            bRet = FileSync.ItemFunctions.UpdateItemTagIDInDB(gblUser.email, gblUser.password, item)
-
-            Return bRet
+            Return FileSync.ItemFunctions.UpdateItemTagIDInDB(gblUser.email, gblUser.password, item)
         Catch ex As Exception
             WriteLog("Error: " & Date.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
         End Try
@@ -171,12 +159,8 @@ Partial Module Initialize
 
     Private Function GetUser(ByVal email As String, ByVal pwd As String, ByRef sErrorMsg As String) As Boolean
         Try
-            Dim bRet As Boolean = False
-
             ' Step #2: Get the User class
-            bRet = FileSync.UserFunctions.InitializeUser(email, pwd, gblUser, sErrorMsg)
-
-            Return bRet
+            Return FileSync.UserFunctions.InitializeUser(email, pwd, gblUser, sErrorMsg)
         Catch ex As Exception
             WriteLog("Error: " & Date.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
         End Try
@@ -184,9 +168,7 @@ Partial Module Initialize
     End Function
     Private Function GetProfile() As String
         Try
-            Dim Profile As String = ""
-            Profile = Environment.UserName
-            Return Profile
+            Return Environment.UserName
         Catch ex As Exception
             WriteLog("Error: " & Date.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
         End Try
@@ -351,7 +333,7 @@ Partial Module Initialize
     ''' its file name is in colWatcher, or an entry with the same local path is already queued.
     ''' </summary>
     Private Sub SearchQueue(ByVal e As FileSystemEventArgs, ByVal type As ProcessType)
-        Dim IsDup As Boolean = False
+        Dim bNotQueued As Boolean = False
         Dim objqueue As New QueueObj
 
         objqueue.e = e
@@ -376,16 +358,16 @@ Partial Module Initialize
                 End If
                 Exit Try
             Else
-                ' IsDup ends True only when no queued entry has the same local path. A match
+                ' bNotQueued ends True only when no queued entry has the same local path. A match
                 ' sets it False and stops the scan, and the event is then not queued.
                 For Each item As QueueObj In FSWQueue
-                    IsDup = True
+                    bNotQueued = True
                     Try
                         ' Both sides pass through GetLocalPath before they are compared.
                         Dim sName As String = FileSync.ProcessItems.GetLocalPath(e.FullPath)
                         Dim sName_Queue As String = FileSync.ProcessItems.GetLocalPath(item.e.Fullpath)
                         If sName_Queue = sName Then
-                            IsDup = False
+                            bNotQueued = False
                             Exit For
                         End If
                     Catch ex As Exception
@@ -395,7 +377,7 @@ Partial Module Initialize
                     End Try
                 Next
             End If
-            If IsDup = True Then
+            If bNotQueued = True Then
                 Dim ofile As New FileInfo(FileSync.ProcessItems.GetLocalPath(e.FullPath))
                 If SearchFileInCollection(ofile.Name, colWatcher) = True Then
                 Else

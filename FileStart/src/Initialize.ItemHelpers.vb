@@ -66,8 +66,7 @@ Partial Module Initialize
 
     Private Function DeleteAllRelatedItems(oitem As FileSync.Item) As Boolean
         Try
-            Dim bItemDeleted = ItemFunctions.DeleteAllLinkItems(gblUser.email, gblUser.password, gblDeviceID, oitem.item_ID)
-            Return bItemDeleted
+            Return ItemFunctions.DeleteAllLinkItems(gblUser.email, gblUser.password, gblDeviceID, oitem.item_ID)
         Catch ex As Exception
             Common.WriteLog("Error: " & Date.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
         End Try

@@ -34,7 +34,7 @@ Partial Module Initialize
             Dim item_path As String = ""
             Dim bHaveCloudMatch As Boolean = False
             Dim dtUpdatedDate As Date
-            Dim dtupdateddates As Date
+            Dim dtOrigUpdatedDate As Date
 
             Try
                 If sFullFilePath.Length < 1 Then
@@ -127,28 +127,28 @@ Partial Module Initialize
                 End Try
 
                 Try
-                    Dim dtatt3 As Date = fi.CreationTime
+                    Dim dtCreate As Date = fi.CreationTime
                     ' SQL Server datetime cannot hold dates before 1753, so only the year is
                     ' forced to 1754 and the month, day and time are kept. For example, 03/15/1700
                     ' 10:30 AM becomes "03/15/1754 10:30:00.0000000 AM".
-                    If dtatt3.Year < 1753 Then
-                        item.item_created_date = dtatt3.ToString("MM/dd/1754 hh:mm:ss.fffffff tt")
+                    If dtCreate.Year < 1753 Then
+                        item.item_created_date = dtCreate.ToString("MM/dd/1754 hh:mm:ss.fffffff tt")
                     Else
-                        item.item_created_date = dtatt3.ToString("MM/dd/yyyy hh:mm:ss.fffffff tt")
+                        item.item_created_date = dtCreate.ToString("MM/dd/yyyy hh:mm:ss.fffffff tt")
                     End If
                 Catch ex As Exception
                     WriteLog("Error: " & Date.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
                 End Try
 
                 Try
-                    Dim dtatt3 As Date = fi.LastWriteTime
-                    If dtatt3.Year < 1753 Then
-                        item.item_modified_date = dtatt3.ToString("MM/dd/1754 hh:mm:ss.fffffff tt")
+                    Dim dtMod As Date = fi.LastWriteTime
+                    If dtMod.Year < 1753 Then
+                        item.item_modified_date = dtMod.ToString("MM/dd/1754 hh:mm:ss.fffffff tt")
                     Else
-                        item.item_modified_date = dtatt3.ToString("MM/dd/yyyy hh:mm:ss.fffffff tt")
+                        item.item_modified_date = dtMod.ToString("MM/dd/yyyy hh:mm:ss.fffffff tt")
                     End If
                     ' The formatted string is converted back to a Date and compared with
-                    ' dtupdateddates during the reconcile step.
+                    ' dtOrigUpdatedDate during the reconcile step.
                     dtUpdatedDate = item.item_modified_date
                 Catch ex As Exception
                     WriteLog("Error: " & Date.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
@@ -163,17 +163,17 @@ Partial Module Initialize
                     WriteLog("Error: " & Date.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
                 End Try
 
-                Dim oldtagid As String = ""
+                Dim sOrigFilePath As String = ""
                 Dim olditem As New FileSync.Item
                 Dim tagid As String = ""
-                Dim buildTagVals As String = ""
-                tagid = FileSync.ProcessItems.ReadfileTag(fi, buildTagVals, True)
+                Dim sCRC As String = ""
+                tagid = FileSync.ProcessItems.ReadfileTag(fi, sCRC, True)
                 ' Tags shorter than 30 characters take the short-tag path, and an 8-character
-                ' buildTagVals is preferred as the CRC. A GUID string is 36 characters, so GUID
+                ' sCRC is preferred as the CRC. A GUID string is 36 characters, so GUID
                 ' tags and empty results go through ValidateTags instead.
                 If tagid.Length > 0 And tagid.Length < 30 Then
-                    If buildTagVals.Length = 8 Then
-                        item.CRC = buildTagVals
+                    If sCRC.Length = 8 Then
+                        item.CRC = sCRC
                     Else
                         item.CRC = tagid
                     End If
@@ -192,7 +192,7 @@ Partial Module Initialize
                         Else
                             olditem = SetTempoItem(item, tagid, "")
                         End If
-                        oldtagid = olditem.item_path_details
+                        sOrigFilePath = olditem.item_path_details
                         shortfiledate = olditem.item_modified_date
                         ' The stored id is adopted only when it is longer than 10 characters, so
                         ' "0" (not in the database) is never copied onto item.
@@ -219,23 +219,19 @@ Partial Module Initialize
                                 'have local copy in same folder - look at date and tagid in both
                                 Dim newfi As New System.IO.FileInfo(origactivepath)
                                 Dim origtagID As String = ""
-                                buildTagVals = ""
-                                origtagID = FileSync.ProcessItems.ReadfileTag(newfi, buildTagVals, True)
+                                sCRC = ""
+                                origtagID = FileSync.ProcessItems.ReadfileTag(newfi, sCRC, True)
                                 ' The decision uses tagid from the event file, not origtagID.
                                 If tagid.Length > 0 And tagid.Length < 30 Then
-                                    If buildTagVals.Length = 8 Then
-                                        item.CRC = buildTagVals
+                                    If sCRC.Length = 8 Then
+                                        item.CRC = sCRC
                                     Else
                                         item.CRC = origtagID
                                     End If
 
                                     item.ItemTagID = ""
                                     origtagID = ""
-                                    Dim oldname As String = ""
-
-                                    oldname = olditem.item_name
-
-                                    If oldname <> item.item_name Then
+                                    If olditem.item_name <> item.item_name Then
                                         'only rename in local active folder (and DB) and rescan folders to create new links
                                         bHaveCloudMatch = True 'being lazy and setting this flag to both sides will pass the date option
                                     End If
@@ -246,7 +242,7 @@ Partial Module Initialize
                                 If origtagID.Length > 0 Then
                                     origtagID = origtagID.Trim
                                     ' The active copy carries the same tag as the record. The ids
-                                    ' are cleared, a new tag is written to this file, and oldtagid
+                                    ' are cleared, a new tag is written to this file, and sOrigFilePath
                                     ' is emptied so no reconcile copy follows.
                                     If origtagID.ToUpper = olditem.ItemTagID.ToString.ToUpper Then
                                         'we already have item in Active Items folder and its in the DB and has tag, its the same as the passed in one - do nothing, stil matched in Cloud Active Items folder
@@ -256,7 +252,7 @@ Partial Module Initialize
                                         origtagID = FileSync.ProcessItems.SetNewItemTagID(fi, False, item, colResetTagIDWatcher, True, "")
                                         item.ItemTagID = origtagID
 
-                                        oldtagid = "" 'empty tagid for ActiveItemsFolder tagid
+                                        sOrigFilePath = ""
 
                                     Else
                                         'need to replace tag id on local item (it exist in ActiveItemsFolder in DB) and rethink things
@@ -298,14 +294,12 @@ Partial Module Initialize
                                 Else
                                     'add crc and tagid to newitem
                                     item.CRC = ""
-                                    oldtagid = ""
+                                    sOrigFilePath = ""
                                     shortfiledate = ""
                                     item.item_ID = ""
-                                    Dim guid As System.Guid
-                                    guid = System.Guid.NewGuid
                                     ' Guid.ToString gives the 36-character hyphenated form, which
                                     ' is long enough to skip the short-tag path.
-                                    item.ItemTagID = guid.ToString
+                                    item.ItemTagID = System.Guid.NewGuid.ToString
                                     bNeedNewItemID = True
                                 End If
                             Else
@@ -345,16 +339,16 @@ Partial Module Initialize
                         Try
                             Dim newfi As New System.IO.FileInfo(item_path)
                             Dim origtagID As String = ""
-                            buildTagVals = ""
-                            origtagID = FileSync.ProcessItems.ReadfileTag(newfi, buildTagVals, True)
+                            sCRC = ""
+                            origtagID = FileSync.ProcessItems.ReadfileTag(newfi, sCRC, True)
                             If tagid.Length > 0 And tagid.Length < 30 Then
                                 Try
                                     tagid = FileSync.ProcessItems.SetNewItemTagID(fi, False, item, colResetTagIDWatcher, False, "")
                                 Catch ex As Exception
                                     WriteLog("Error: " & Date.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
                                 End Try
-                                If buildTagVals.Length = 8 Then
-                                    item.CRC = buildTagVals
+                                If sCRC.Length = 8 Then
+                                    item.CRC = sCRC
                                 Else
                                     item.CRC = origtagID
                                 End If
@@ -371,20 +365,18 @@ Partial Module Initialize
                                         ' "{01234567-89AB-CDEF-0123-456789ABCDEF}" becomes
                                         ' "01234567-89ab-cdef-0123-456789abcdef". Text that is not
                                         ' a GUID is replaced with a new GUID.
-                                        Dim oldguid As Guid = New Guid(origtagID)
-                                        origtagID = oldguid.ToString
+                                        origtagID = New Guid(origtagID).ToString
                                     Catch ex As Exception
-                                        Dim newguid As Guid = Guid.NewGuid
-                                        origtagID = newguid.ToString
+                                        origtagID = Guid.NewGuid.ToString
                                     End Try
                                 End If
 
                                 item.ItemTagID = origtagID
                             End If
 
-                            ' Clearing oldtagid means the reconcile step does nothing for this
+                            ' Clearing sOrigFilePath means the reconcile step does nothing for this
                             ' file.
-                            oldtagid = ""
+                            sOrigFilePath = ""
                             item.item_ID = Nothing
                             olditem.item_ID = Nothing
 
@@ -404,11 +396,9 @@ Partial Module Initialize
                                 Try
                                     ' The same normalisation as above, applied to a tag that is
                                     ' not on the short-tag path.
-                                    Dim oldguid As Guid = New Guid(tagid)
-                                    tagid = oldguid.ToString
+                                    tagid = New Guid(tagid).ToString
                                 Catch ex As Exception
-                                    Dim newguid As Guid = Guid.NewGuid
-                                    tagid = newguid.ToString
+                                    tagid = Guid.NewGuid.ToString
                                 End Try
                             End If
                             item.ItemTagID = tagid
@@ -479,17 +469,17 @@ Partial Module Initialize
                         ' Or evaluates both sides. Directory.Exists returns False for Nothing, so
                         ' a missing path reaches the Is Nothing test without throwing.
                         If System.IO.Directory.Exists(olditem.item_path) Or olditem.item_path Is Nothing Then
-                            ' oldtagid holds olditem.item_path_details from the lookup, so it is
-                            ' the recorded full path of the original copy, not a tag. An empty
+                            ' sOrigFilePath holds olditem.item_path_details from the lookup, the
+                            ' recorded full path of the original copy. An empty
                             ' value skips this whole reconcile step, which is why the branches
                             ' above clear it.
-                            If oldtagid.Length > 0 Then
-                                Dim oldfi As New System.IO.FileInfo(oldtagid)
+                            If sOrigFilePath.Length > 0 Then
+                                Dim oldfi As New System.IO.FileInfo(sOrigFilePath)
                                 Dim oldfifiledate As String = ""
                                 Dim bOriginalMissing As Boolean = False
-                                If System.IO.File.Exists(oldtagid) Then
+                                If System.IO.File.Exists(sOrigFilePath) Then
                                     oldfifiledate = oldfi.LastWriteTime.ToString("MM/dd/yyyy hh:mm:ss.fffffff tt")
-                                    dtupdateddates = oldfifiledate
+                                    dtOrigUpdatedDate = oldfifiledate
                                     'have local copy in same folder - look at date and tagid in both
                                     If Not olditem.OrigFailSyncBit Is Nothing Then
                                         If olditem.OrigFailSyncBit.ToString.Length > 0 Then
@@ -513,18 +503,18 @@ Partial Module Initialize
                                 ' "(Copy)" is made. Otherwise the files are treated as the same
                                 ' file and only the newer side is copied.
                                 If Not shortfiledate = oldfifiledate Then
-                                    If Not dtupdateddates = dtUpdatedDate Then
+                                    If Not dtOrigUpdatedDate = dtUpdatedDate Then
                                         If Not olditem.item_path.ToString.ToUpper = gblCloudActiveItemsFolder.ToUpper Then
                                             'make copy of this item and rename old item to new name
                                             Dim newcopyfilename As String = ""
                                             Dim newcopypath As String = ""
                                             Dim newcopysuffix As String = ""
-                                            Dim newfi3 As New System.IO.FileInfo(oldtagid)
+                                            Dim fiOrig As New System.IO.FileInfo(sOrigFilePath)
                                             ' A read-only original gets no "(Copy)".
-                                            If Not newfi3.IsReadOnly Then
+                                            If Not fiOrig.IsReadOnly Then
                                                 newcopypath = olditem.item_path
-                                                newcopyfilename = System.IO.Path.GetFileNameWithoutExtension(oldtagid)
-                                                newcopysuffix = System.IO.Path.GetExtension(oldtagid)
+                                                newcopyfilename = System.IO.Path.GetFileNameWithoutExtension(sOrigFilePath)
+                                                newcopysuffix = System.IO.Path.GetExtension(sOrigFilePath)
                                                 ' Example: "C:\Docs\report.docx" gives
                                                 ' "C:\Docs\report (Copy).docx". Copy overwrites an
                                                 ' existing file of that name.
@@ -541,11 +531,9 @@ Partial Module Initialize
                                                     Dim itempath As String = gblCloudActiveItemsFolder & "\" & olditem.item_name
                                                     System.IO.File.Copy(itempath, newcopyfilename, True)
 
-                                                    Dim newfi2 As System.IO.FileInfo = New System.IO.FileInfo(newcopyfilename)
-                                                    Dim NewGuid2 As Guid = Guid.NewGuid
                                                     ' The copy gets a fresh GUID tag so it is tracked as
                                                     ' a separate item from the original.
-                                                    FileSync.ProcessItems.SetNewItemTagID(newfi2, False, item, colResetTagIDWatcher, True, NewGuid2.ToString)
+                                                    FileSync.ProcessItems.SetNewItemTagID(New System.IO.FileInfo(newcopyfilename), False, item, colResetTagIDWatcher, True, Guid.NewGuid.ToString)
                                                 Catch ex As Exception
                                                     WriteLog("Error 1: " & Date.Now.ToString & " " & ex.Message)
                                                 End Try
@@ -561,7 +549,7 @@ Partial Module Initialize
                                             ' No restore when the recorded location is the active
                                             ' items folder itself.
                                             If olditem.item_path <> gblCloudActiveItemsFolder Then
-                                                System.IO.File.Copy(item_path, oldtagid, True)
+                                                System.IO.File.Copy(item_path, sOrigFilePath, True)
                                             End If
 
                                         Catch ex As Exception
@@ -569,31 +557,31 @@ Partial Module Initialize
                                             ' Retry with read-only cleared, then set it back. A
                                             ' second failure is not caught here and propagates to
                                             ' the outer handler.
-                                            FileSync.ProcessItems.SetFileReadWrite(oldtagid, True)
-                                            System.IO.File.Copy(item_path, oldtagid, True)
-                                            FileSync.ProcessItems.SetFileReadWrite(oldtagid, False)
+                                            FileSync.ProcessItems.SetFileReadWrite(sOrigFilePath, True)
+                                            System.IO.File.Copy(item_path, sOrigFilePath, True)
+                                            FileSync.ProcessItems.SetFileReadWrite(sOrigFilePath, False)
                                         End Try
 
                                     Else
                                         ' The newer file overwrites the older one in either
                                         ' direction. When the dates are equal, nothing is copied.
-                                        If FileSync.ProcessItems.IsNewItemDateNewer(item_path, oldtagid) Then
+                                        If FileSync.ProcessItems.IsNewItemDateNewer(item_path, sOrigFilePath) Then
                                             Try
-                                                System.IO.File.Copy(item_path, oldtagid, True)
+                                                System.IO.File.Copy(item_path, sOrigFilePath, True)
                                             Catch ex As Exception
                                                 WriteLog("Error 3: " & Date.Now.ToString & " " & ex.Message)
-                                                FileSync.ProcessItems.SetFileReadWrite(oldtagid, True)
-                                                System.IO.File.Copy(item_path, oldtagid, True)
-                                                FileSync.ProcessItems.SetFileReadWrite(oldtagid, False)
+                                                FileSync.ProcessItems.SetFileReadWrite(sOrigFilePath, True)
+                                                System.IO.File.Copy(item_path, sOrigFilePath, True)
+                                                FileSync.ProcessItems.SetFileReadWrite(sOrigFilePath, False)
                                             End Try
 
-                                        ElseIf FileSync.ProcessItems.IsNewItemDateNewer(oldtagid, item_path) Then
+                                        ElseIf FileSync.ProcessItems.IsNewItemDateNewer(sOrigFilePath, item_path) Then
                                             Try
-                                                System.IO.File.Copy(oldtagid, item_path, True)
+                                                System.IO.File.Copy(sOrigFilePath, item_path, True)
                                             Catch ex As Exception
                                                 WriteLog("Error 4: " & Date.Now.ToString & " " & ex.Message)
                                                 FileSync.ProcessItems.SetFileReadWrite(item_path, True)
-                                                System.IO.File.Copy(oldtagid, item_path, True)
+                                                System.IO.File.Copy(sOrigFilePath, item_path, True)
                                                 FileSync.ProcessItems.SetFileReadWrite(item_path, False)
                                             End Try
                                         End If
@@ -624,14 +612,14 @@ Partial Module Initialize
                         ' items folder, the original is renamed to the new name in its own folder,
                         ' and then refreshed from the active copy if that copy is newer.
                         If directoryname.ToUpper = gblCloudActiveItemsFolder.ToUpper Then
-                            If System.IO.File.Exists(oldtagid) Then
+                            If System.IO.File.Exists(sOrigFilePath) Then
                                 'lets rename name and item path to this one
                                 Dim activepath As String = gblCloudActiveItemsFolder & "\" & item.item_name
                                 Try
                                     ' Rename throws if the target already exists. The handler then
                                     ' overwrites the target from the active copy with read-only
                                     ' cleared.
-                                    Rename(oldtagid, item.item_path_details)
+                                    Rename(sOrigFilePath, item.item_path_details)
                                     If FileSync.ProcessItems.IsNewItemDateNewer(activepath, item.item_path_details) Then
                                         System.IO.File.Copy(activepath, item.item_path_details, True)
                                     End If
@@ -646,7 +634,7 @@ Partial Module Initialize
 
                                 'Try changing name of RI folder
                                 Try
-                                    FileSync.ProcessItems.RenameRIFolder(oldtagid, item.item_path_details)
+                                    FileSync.ProcessItems.RenameRIFolder(sOrigFilePath, item.item_path_details)
                                 Catch ex As Exception
                                     WriteLog("Error: " & Date.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
                                 End Try
@@ -660,7 +648,7 @@ Partial Module Initialize
                                 End Try
 
                                 'fix missing old name - should be updated item path also
-                                item.old_FileName = oldtagid
+                                item.old_FileName = sOrigFilePath
                                 UpdateFailedSyncBitInDB(item)
 
 

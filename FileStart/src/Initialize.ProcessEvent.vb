@@ -100,12 +100,12 @@ Partial Module Initialize
                         Return False
                     End If
 
-                    Dim iDiffSeconds As Object
+                    Dim iDiffMilliseconds As Object
                     '3. ignore additional events for the same file if an event for it was raised shortly before
                     Try
                         ' Debounce for repeated events on the same file. sFileName holds the name
-                        ' from the previous pass, and iDiffSeconds is in milliseconds despite its
-                        ' name (TotalSeconds * 1000). For example, an event 0.6 s after the last
+                        ' from the previous pass, and iDiffMilliseconds holds the difference in
+                        ' milliseconds (TotalSeconds * 1000). For example, an event 0.6 s after the last
                         ' gives 600, which is under 1000 in production mode, so it is dropped. The
                         ' non-production window is 240000 ms, or four minutes. Every dropped event
                         ' moves LastTimeEventRaised forward, so a steady stream of events keeps
@@ -113,14 +113,14 @@ Partial Module Initialize
                         If FileInfo.Name = sFileName AndAlso LastTimeEventRaised <> "#12:00:00 AM#" Then
                             Dim dtNew As DateTime = DateTime.Now
                             Dim dDiff As TimeSpan = DateTime.Now - LastTimeEventRaised
-                            iDiffSeconds = dDiff.TotalSeconds * 1000
+                            iDiffMilliseconds = dDiff.TotalSeconds * 1000
                             If bProductionMode Then
-                                If iDiffSeconds < 1000 Then
+                                If iDiffMilliseconds < 1000 Then
                                     LastTimeEventRaised = DateTime.Now
                                     Return False
                                 End If
                             Else
-                                If iDiffSeconds < 240000 Then
+                                If iDiffMilliseconds < 240000 Then
                                     LastTimeEventRaised = DateTime.Now
                                     Return False
                                 End If
@@ -204,11 +204,11 @@ Partial Module Initialize
                         Dim TestItem As New FileSync.Item()
                         Dim sOrigFilePath As String = ""
                         Dim sRealTagID As String = ""
-                        Dim sTmptagidentifier As String = ""
+                        Dim sCRC As String = ""
                         ' A tag of 1 to 29 characters goes to SetTempoItem as its third argument.
                         ' Anything else, including an empty tag, passes through ValidateTags first
                         ' and goes in as the second argument.
-                        sRealTagID = FileSync.ProcessItems.ReadfileTag(FileInfo, sTmptagidentifier, True)
+                        sRealTagID = FileSync.ProcessItems.ReadfileTag(FileInfo, sCRC, True)
                         Try
                             If sRealTagID.Length > 0 And sRealTagID.Length < 30 Then
                                 TestItem = SetTempoItem(currItem, "", sRealTagID)
@@ -229,40 +229,40 @@ Partial Module Initialize
                             ' same-named copy in the cloud folder is read. If not, the file is
                             ' treated as a rename and keeps the database tag and CRC.
                             If (TestItem.matching_bit = "1" Or TestItem.matching_bit = "2") And TestItem.item_ID <> "0" Then
-                                Dim syncIt As String = gblCloudActiveItemsFolder & "\" & TestItem.item_name
+                                Dim sSyncPath As String = gblCloudActiveItemsFolder & "\" & TestItem.item_name
                                 Try
                                     If File.Exists(TestItem.item_path_details) Then
                                         CheckSyncDirFull = True
-                                        Dim FileInfSync As New IO.FileInfo(syncIt)
-                                        Dim skipMatchOld As String = ""
-                                        skipMatchOld = FileSync.ProcessItems.ReadfileTag(FileInfSync, sTmptagidentifier, True)
+                                        Dim FileInfSync As New IO.FileInfo(sSyncPath)
+                                        Dim sSyncTagID As String = ""
+                                        sSyncTagID = FileSync.ProcessItems.ReadfileTag(FileInfSync, sCRC, True)
 
                                         If sRealTagID.Length > 0 And sRealTagID.Length < 30 Then
                                             ' A short tag means a CRC-style value. An 8-character
-                                            ' sTmptagidentifier takes priority over the tag read
+                                            ' sCRC takes priority over the tag read
                                             ' from the cloud copy.
-                                            If sTmptagidentifier.Length = 8 Then
-                                                currItem.CRC = sTmptagidentifier
+                                            If sCRC.Length = 8 Then
+                                                currItem.CRC = sCRC
                                             Else
-                                                currItem.CRC = skipMatchOld
+                                                currItem.CRC = sSyncTagID
                                             End If
-                                            skipMatchOld = ""
+                                            sSyncTagID = ""
                                         Else
-                                            skipMatchOld = FileSync.ProcessItems.ValidateTags(skipMatchOld)
+                                            sSyncTagID = FileSync.ProcessItems.ValidateTags(sSyncTagID)
                                         End If
 
-                                        If skipMatchOld.Length > 0 Then
-                                            skipMatchOld = skipMatchOld.Trim
+                                        If sSyncTagID.Length > 0 Then
+                                            sSyncTagID = sSyncTagID.Trim
                                             ' The cloud folder copy carries the same tag as the
                                             ' database row. The opened file loses its item_ID and
                                             ' gets a fresh tag from SetNewItemTagID, so it is
                                             ' recorded as a new item.
-                                            If skipMatchOld.ToUpper = TestItem.ItemTagID.ToString.ToUpper Then
-                                                skipMatchOld = ""
+                                            If sSyncTagID.ToUpper = TestItem.ItemTagID.ToString.ToUpper Then
+                                                sSyncTagID = ""
                                                 currItem.item_ID = Nothing
                                                 TestItem.item_ID = Nothing
-                                                skipMatchOld = FileSync.ProcessItems.SetNewItemTagID(FileInfo, False, currItem, colResetTagIDWatcher, True, "")
-                                                currItem.ItemTagID = skipMatchOld
+                                                sSyncTagID = FileSync.ProcessItems.SetNewItemTagID(FileInfo, False, currItem, colResetTagIDWatcher, True, "")
+                                                currItem.ItemTagID = sSyncTagID
                                                 sOrigFilePath = ""
                                             Else
                                                 ' Order matters here. ItemTagID briefly holds the
@@ -270,11 +270,11 @@ Partial Module Initialize
                                                 ' row, with NewItemTagID set to the tag read from
                                                 ' the cloud folder copy. ItemTagID then switches to
                                                 ' that cloud tag for the rest of the method.
-                                                currItem.NewItemTagID = skipMatchOld
+                                                currItem.NewItemTagID = sSyncTagID
                                                 currItem.Device_ID = gblDeviceID
                                                 currItem.ItemTagID = TestItem.ItemTagID
                                                 UpdateItemTagIDInDB(currItem)
-                                                currItem.ItemTagID = skipMatchOld
+                                                currItem.ItemTagID = sSyncTagID
                                             End If
                                         End If
                                         FileInfSync = Nothing
@@ -293,18 +293,18 @@ Partial Module Initialize
                                     currItem.CRC = TestItem.CRC
                                     GetAllItemsByCRCFromDB(currItem, AllItemsResult)
                                     If AllItemsResult.GetAllItemsByNameResult.Count > 0 Then
-                                        For Each ChckPath As FileSync.Item In AllItemsResult.GetAllItemsByNameResult
+                                        For Each oMatchItem As FileSync.Item In AllItemsResult.GetAllItemsByNameResult
                                             gotIt = False
                                             Try
-                                                For Each deviceid As FileSync.CloudSettingRequest In gblCloudSettingList.GetUserCloudSettingsResult
-                                                    If ChckPath.Device_ID = deviceid.Device_ID And ChckPath.Device_ID = gblDeviceID Then
-                                                        If ChckPath.item_path <> deviceid.Cloud_Upload_Folder Then
-                                                            If Not File.Exists(ChckPath.item_path_details) Then
-                                                                currItem.item_ID = ChckPath.item_ID
-                                                                TestItem.item_ID = ChckPath.item_ID
-                                                                TestItem.item_path_details = ChckPath.item_path_details
-                                                                TestItem.ItemTagID = ChckPath.ItemTagID
-                                                                TestItem.item_name = ChckPath.item_name
+                                                For Each oCloudSetting As FileSync.CloudSettingRequest In gblCloudSettingList.GetUserCloudSettingsResult
+                                                    If oMatchItem.Device_ID = oCloudSetting.Device_ID And oMatchItem.Device_ID = gblDeviceID Then
+                                                        If oMatchItem.item_path <> oCloudSetting.Cloud_Upload_Folder Then
+                                                            If Not File.Exists(oMatchItem.item_path_details) Then
+                                                                currItem.item_ID = oMatchItem.item_ID
+                                                                TestItem.item_ID = oMatchItem.item_ID
+                                                                TestItem.item_path_details = oMatchItem.item_path_details
+                                                                TestItem.ItemTagID = oMatchItem.ItemTagID
+                                                                TestItem.item_name = oMatchItem.item_name
                                                                 bRenameMode = True
                                                                 gotIt = True
                                                                 Exit For
@@ -332,18 +332,18 @@ Partial Module Initialize
                                 Try
                                     Dim FileInfSync As New IO.FileInfo(LocalFile)
                                     Dim sRealTagID2 As String = ""
-                                    sTmptagidentifier = ""
-                                    sRealTagID2 = FileSync.ProcessItems.ReadfileTag(FileInfSync, sTmptagidentifier, True)
+                                    sCRC = ""
+                                    sRealTagID2 = FileSync.ProcessItems.ReadfileTag(FileInfSync, sCRC, True)
 
                                     If sRealTagID.Length > 0 And sRealTagID.Length < 30 Then
                                         ' A second read of the tag equal to 18100800 leaves the
                                         ' CRC empty. Any other short tag becomes the CRC,
-                                        ' preferring an 8-character sTmptagidentifier.
+                                        ' preferring an 8-character sCRC.
                                         If sRealTagID2 = "18100800" Then
                                             currItem.CRC = ""
                                         Else
-                                            If sTmptagidentifier.Length = 8 Then
-                                                currItem.CRC = sTmptagidentifier
+                                            If sCRC.Length = 8 Then
+                                                currItem.CRC = sCRC
                                             Else
                                                 currItem.CRC = sRealTagID2
                                             End If
@@ -362,8 +362,7 @@ Partial Module Initialize
                                             If System.Guid.TryParse(sRealTagID2, guidResult) Then
                                                 sRealTagID2 = guidResult.ToString
                                             Else
-                                                Dim iFunnyTagID As Guid = System.Guid.NewGuid()
-                                                sRealTagID2 = iFunnyTagID.ToString
+                                                sRealTagID2 = System.Guid.NewGuid().ToString
                                             End If
                                         End If
 
@@ -389,8 +388,7 @@ Partial Module Initialize
                                             If System.Guid.TryParse(sRealTagID, guidResult) Then
                                                 sRealTagID = guidResult.ToString
                                             Else
-                                                Dim iFunnyTagID As Guid = System.Guid.NewGuid()
-                                                sRealTagID = iFunnyTagID.ToString
+                                                sRealTagID = System.Guid.NewGuid().ToString
                                             End If
                                             currItem.ItemTagID = sRealTagID
                                         End If
@@ -520,8 +518,7 @@ Partial Module Initialize
                                                         IO.File.Copy(src, currItem.item_path_details, True)
                                                     End If
                                                 Catch execRen As Exception
-                                                    Dim sErrorMessage As String = "Original Path NOT Available: "
-                                                    WriteLog(sErrorMessage & DateTime.Now.ToString & " " & TestItem.item_path_details)
+                                                    WriteLog("Original Path NOT Available: " & DateTime.Now.ToString & " " & TestItem.item_path_details)
                                                 End Try
                                                 Try
                                                     FileSync.ProcessItems.RenameRIFolder(sOrigFilePath, currItem.item_path_details)
@@ -631,16 +628,14 @@ Partial Module Initialize
                                             Try
                                                 IO.File.Copy(LocalFile, sOrigFilePath, True)
                                             Catch execRen As Exception
-                                                Dim sErrorMessage As String = "Original Path NOT Available: "
-                                                WriteLog(sErrorMessage & DateTime.Now.ToString & " " & TestItem.item_path_details)
+                                                WriteLog("Original Path NOT Available: " & DateTime.Now.ToString & " " & TestItem.item_path_details)
                                             End Try
 
                                         ElseIf FileSync.ProcessItems.IsNewItemDateNewer(sOrigFilePath, LocalFile) Then
                                             Try
                                                 IO.File.Copy(sOrigFilePath, LocalFile, True)
                                             Catch execRen As Exception
-                                                Dim sErrorMessage As String = "Original Path NOT Available: "
-                                                WriteLog(sErrorMessage & DateTime.Now.ToString & " " & TestItem.item_path_details)
+                                                WriteLog("Original Path NOT Available: " & DateTime.Now.ToString & " " & TestItem.item_path_details)
                                             End Try
                                         End If
                                     End If

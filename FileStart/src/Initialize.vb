@@ -50,7 +50,7 @@ Partial Module Initialize
     Const SW_SHOWMINIMIZED As Integer = 2
     Public gintIdle As Integer
     Public gintInterval As Integer
-    Public oWorkerThread2 As New System.Threading.Thread(AddressOf WorkerThread.ProcessFiles)
+    Public oWorkerThread As New System.Threading.Thread(AddressOf WorkerThread.ProcessFiles)
     Private gblDontWatch As Boolean = False
     Private gblInMain As Boolean = False
     Private gblDisplayMsgCount As Integer = 0
@@ -75,7 +75,7 @@ Partial Module Initialize
 
         sProfile = ""
         sProfile = GetProfile()
-        Dim sError As String = Common.GetErrorLogPath()
+        Dim sErrorLogPath As String = Common.GetErrorLogPath()
 
         If bProductionMode = True Then
             If gblIsDebugOn = False Then
@@ -138,14 +138,14 @@ Partial Module Initialize
         Dim bUserExists As Boolean
 
         Try
-            Dim sError2 As String = "'"
-            bUserExists = GetUser(sEmail, sPwd, sError2)
+            Dim sErrorMsg As String = "'"
+            bUserExists = GetUser(sEmail, sPwd, sErrorMsg)
 
             If bUserExists = False Then
                 ' Only errors that begin with one of these network phrases count as offline. Main
                 ' then retries every 30 minutes (1800000 ms), and Application.Run blocks here
                 ' while it waits.
-                If sError2.IndexOf("The remote name could not be resolved") = 0 Or sError2.IndexOf("Unable to connect to the remote server") = 0 Then
+                If sErrorMsg.IndexOf("The remote name could not be resolved") = 0 Or sErrorMsg.IndexOf("Unable to connect to the remote server") = 0 Then
                     ' An enabled timer means this is a retry from the tick and the service is
                     ' still unreachable. Return to the tick and keep waiting.
                     If CheckServiceAvail.Enabled = False Then
@@ -175,7 +175,7 @@ Partial Module Initialize
                 End If
 
             End If
-            sError = Common.GetErrorLogPath()
+            sErrorLogPath = Common.GetErrorLogPath()
         Catch ex As Exception
             WriteLog("Error: " & Date.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
         End Try
@@ -270,8 +270,8 @@ Partial Module Initialize
                 gblnStopThreads = False
 
 
-                oWorkerThread2.IsBackground = True
-                oWorkerThread2.Start()
+                oWorkerThread.IsBackground = True
+                oWorkerThread.Start()
             End If
         Catch ex As Exception
             WriteLog("Error: " & Date.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
@@ -307,8 +307,7 @@ Partial Module Initialize
 
             If IO.File.Exists(sPath) Then
                 Dim fvi As FileVersionInfo = FileVersionInfo.GetVersionInfo(sPath)
-                Dim sProductV As String = fvi.ProductVersion
-                sBuild = sProductV
+                sBuild = fvi.ProductVersion
 
 
             End If
@@ -317,22 +316,21 @@ Partial Module Initialize
             ' Fall back to the relative path after any error.
             sPath = "FileStart.exe"
             Dim fvi As FileVersionInfo = FileVersionInfo.GetVersionInfo(sPath)
-            Dim sProductV As String = fvi.ProductVersion
-            sBuild = sProductV
+            sBuild = fvi.ProductVersion
         End Try
         ' Written even when no version was found, in which case the value is an empty string.
         SetBuildRegistry(sBuild)
         Return sBuild
     End Function
     Public Sub SetBuildRegistry(ByVal sBuild As String)
-        Dim regMozilla As RegistryKey
-        regMozilla = Registry.CurrentUser.OpenSubKey("SOFTWARE\Peldavan\", True)
+        Dim regPeldavan As RegistryKey
+        regPeldavan = Registry.CurrentUser.OpenSubKey("SOFTWARE\Peldavan\", True)
         Try
             ' Create the key under HKCU\Software when it is missing. The value itself is written
             ' through pubRegKey.
-            If regMozilla Is Nothing Then
+            If regPeldavan Is Nothing Then
                 Using softwareKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\", True)
-                    regMozilla = softwareKey.CreateSubKey("Peldavan")
+                    regPeldavan = softwareKey.CreateSubKey("Peldavan")
                 End Using
             End If
             My.Computer.Registry.SetValue(pubRegKey, "FileStart.exe", sBuild)
@@ -342,7 +340,7 @@ Partial Module Initialize
             WriteLog("Error: " & Date.Now.ToString & " " & ex.Message & " -" & ex.StackTrace.Substring(ex.StackTrace.Length - 8, 8))
         End Try
 
-        regMozilla.Close()
+        regPeldavan.Close()
 
     End Sub
     ''' <summary>

@@ -39,7 +39,7 @@ Public Class EngineFixture
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Initialize.gblnStopThreads = True
-        Initialize.oWorkerThread2.Join(60000)
+        Initialize.oWorkerThread.Join(60000)
         Initialize.DestroyCloudWatcher()
         Initialize.DestroyRecentWatcher()
         Initialize.colWatcher.Clear()
